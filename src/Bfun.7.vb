@@ -67,6 +67,7 @@ Partial Public Class Bfun
             sCurName部門名 = refdtCost.Rows(0)("類別") & ""
 
             sTmpS01 = refdtCost.Rows(0)("類別品代碼") & ""
+            s類別品代碼 = sTmpS01
 
             C02 = refdtCost.Rows(0)("C03") & ""   '符合類別
             C00 = refdtCost.Rows(0)("C02") & "" '類別(A:指定單品
@@ -401,5 +402,52 @@ Partial Public Class Bfun
         Return True
     End Function
 
+
+    ''' <summary>
+    ''' 類別品代碼 of the promotion being worked, read by the row filters below.
+    ''' </summary>
+    Private s類別品代碼 As String = ""
+
+    ''' <summary>
+    ''' A line not yet discounted whose item code C01 is the promotion's item.
+    ''' </summary>
+    Private Function fun_指定商品(r As DataRow) As Boolean
+        Return r.Item("DisType") & "" = "" AndAlso Fun_Days.Trim(r.Item("C01")).ToLower = Fun_Days.Trim(s類別品代碼).ToLower
+    End Function
+
+    ''' <summary>
+    ''' A line not yet discounted whose category kindid is the promotion's category.
+    ''' </summary>
+    Private Function fun_非指定商品(r As DataRow) As Boolean
+        Return r.Item("DisType") & "" = "" AndAlso Fun_Days.Trim(r.Item("kindid")).ToLower = Fun_Days.Trim(s類別品代碼).ToLower
+    End Function
+
+    ''' <summary>
+    ''' A line with a quantity.
+    ''' </summary>
+    Private Function fun_數量(r As DataRow) As Boolean
+        Return CDBL_X(r.Item("C02")) <> 0
+    End Function
+
+    ''' <summary>
+    ''' A line with a list price.
+    ''' </summary>
+    Private Function fun_金額(r As DataRow) As Boolean
+        Return CDBL_X(r.Item("DefAmt")) <> 0
+    End Function
+
+    ''' <summary>
+    ''' The line's list amount, DefAmt × C02 (the 數量金額 of Bfun7.vb).
+    ''' </summary>
+    Private Function element_qty(r As DataRow) As Double
+        Return CDBL_X(r.Item("DefAmt")) * CDBL_X(r.Item("C02"))
+    End Function
+
+    ''' <summary>
+    ''' The line's quantity C02, so that Da1 / Db1 is the list unit price (2 × 120 − 200 = 40).
+    ''' </summary>
+    Private Function element_m(r As DataRow) As Double
+        Return CDBL_X(r.Item("C02"))
+    End Function
 
 End Class

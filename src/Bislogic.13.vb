@@ -650,30 +650,6 @@ Partial Public Class Bislogic
         End Try
     End Function
 
-    ''' <summary>
-    ''' Turns a comma-separated list into items, each quoted by DB.sqlstr. Items may come with or
-    ''' without surrounding single quotes. For example, "'A', B" becomes the two items A and B. A
-    ''' quoted item has its doubled quotes reduced first, so 'O''K' is passed on as O'K and
-    ''' DB.sqlstr quotes it again.
-    ''' </summary>
-    Private Function fun_SqlInList(ByRef DB As ClassDB, ByVal byList As String) As String
-        Dim result As String = ""
-        ' Splitting on every comma ignores quotes. An item containing a comma, such as 'a,b',
-        ' breaks into two pieces, and neither piece is unquoted. Empty parts from ",," or a
-        ' trailing comma still produce an item.
-        For Each part As String In byList.Split(","c)
-            Dim item As String = part.Trim()
-            ' The length check stops a lone "'" from counting as both its own opening and closing
-            ' quote.
-            If item.Length >= 2 AndAlso item.StartsWith("'") AndAlso item.EndsWith("'") Then
-                item = item.Substring(1, item.Length - 2).Replace("''", "'")
-            End If
-            ' The comma goes only between items, never before the first one.
-            If result <> "" Then result = result & ","
-            result = result & DB.sqlstr(item, False)
-        Next
-        Return result
-    End Function
 
 
 End Class

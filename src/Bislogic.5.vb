@@ -72,6 +72,54 @@ Partial Public Class Bislogic
         End Try
     End Function
     ''' <summary>
+    ''' Forward twin of fun_RP_paydel: adds the lines of type strType of receipt strA01 to what the
+    ''' documents they pay have received ('A' TBB009.C38, 'B' TBB016.C12, 'C' TBB009L.C92, 'D'
+    ''' TBB171.C09). With strA01 blank the lines are those of the receipt just written, still in
+    ''' #TBB101Temp. strARA17 is taken as the caller passes it. Any exception returns False with
+    ''' the message in ErrMessage.
+    ''' </summary>
+    Public Function fun_RP_ReceiptUp(ByRef DB As ClassDB, strType As String, strA01 As String, strARA17 As String, ByRef ErrMessage As String) As Boolean
+        Dim tSql As String
+        Dim sbSql As New System.Text.StringBuilder
+
+        Try
+            tSql = String.Format(" select C01,sum(C03) as C03 into {0} ", fun_TQL.Ft_Tb(DB.PubDBType, "TBB101SumTemp"))
+            tSql += " from " & IIf(strA01 = "", fun_TQL.Ft_Tb(DB.PubDBType, "TBB101Temp"), "TBB101")
+            tSql += " where C04=?" & IIf(strA01 = "", "", " and A01=?")
+            tSql += " Group by C01"
+            DB.objCmd.CommandText = tSql
+            DB.objCmd.Parameters.AddWithValue("C04", strType)
+            If strA01 <> "" Then DB.objCmd.Parameters.AddWithValue("A01", strA01)
+            Try
+                DB.objCmd.ExecuteNonQuery()
+            Finally
+                DB.objCmd.Parameters.Clear()
+            End Try
+
+            Select Case strType
+                Case "A"
+                    tSql = fun_TQL.Ft_Update_Join(DB.PubDBType, "TBB009", fun_TQL.Ft_Tb(DB.PubDBType, "TBB101SumTemp"), "a.C38=isnull(a.C38,0)+b.C03", "a.A01=b.C01")
+                Case "B"
+                    tSql = fun_TQL.Ft_Update_Join(DB.PubDBType, "TBB016", fun_TQL.Ft_Tb(DB.PubDBType, "TBB101SumTemp"), "a.C12=isnull(a.C12,0)+b.C03", "a.A01=b.C01")
+                Case "C"
+                    tSql = fun_TQL.Ft_Update_Join(DB.PubDBType, "TBB009L", fun_TQL.Ft_Tb(DB.PubDBType, "TBB101SumTemp"), "a.C92=isnull(a.C92,0)+b.C03", "a.A01=b.C01")
+                Case "D"
+                    tSql = fun_TQL.Ft_Update_Join(DB.PubDBType, "TBB171", fun_TQL.Ft_Tb(DB.PubDBType, "TBB101SumTemp"), "a.C09=isnull(a.C09,0)+b.C03", "a.A01=b.C01")
+                Case Else
+                    tSql = ""
+            End Select
+            sbSql.AppendLine(tSql)
+            tSql = String.Format(" Drop Table {0}", fun_TQL.Ft_Tb(DB.PubDBType, "TBB101SumTemp"))
+            sbSql.AppendLine(tSql)
+            fun_TQL.Exec_SqlMSAC(DB, sbSql, False, Nothing)
+
+            Return True
+        Catch ex As Exception
+            ErrMessage = Err.Description
+            Return False
+        End Try
+    End Function
+    ''' <summary>
     ''' With leAddEidt True this deducts card use, as the negative sum of C22 per customer and card.
     ''' With False it gives the same amount back, with no overdraw check. Lines with C15 or C17
     ''' blank or NULL are skipped.

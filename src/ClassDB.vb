@@ -413,7 +413,7 @@ Public Class ClassDB
     ''' becomes "0". In text mode, single quotes become spaces and the value is trimmed, so "O'Brien
     ''' " gives 'O Brien'. If PubDBType is neither ACCESS nor MSSQL, the result is "".
     ''' </summary>
-    Function sqlstr(ByVal cRValue As Object, ByVal BooIsnumeric As Boolean)
+    Function sqlstr(ByVal cRValue As Object, Optional ByVal BooIsnumeric As Boolean = False)
         Dim [cStr] As String = ""
         ' Nothing and DBNull become "" here, so the checks below always work on a string.
         cRValue = cRValue & ""

@@ -195,7 +195,7 @@ Module Fun_Days
     Public Function Cdays() As String
         Return Date.Now.ToString("yyyy/MM/dd", System.Globalization.CultureInfo.InvariantCulture)
     End Function
-    Public Function RoundS(ByVal DouValue As Object, ByVal DouPrecise As Double) As Double
+    Public Function RoundS(ByVal DouValue As Object, Optional ByVal DouPrecise As Double = 0) As Double
         DouValue = DouValue & ""
         If Not IsNumeric(DouValue) Then DouValue = 0
         Select Case DouPrecise
