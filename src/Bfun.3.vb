@@ -464,6 +464,9 @@ Partial Public Class Bfun
                     Err.Raise(1)
                 Else
                     If refdtCost.Rows.Count <= 0 Then
+                    ElseIf fun_配組活動_處理(DB, refdtCost, refdtItemGroup, refdtItem, refdt贈品, byLang, errMessage) = False Then
+                        Err.Description = errMessage
+                        Err.Raise(1)
                     End If
                 End If
 
@@ -475,6 +478,9 @@ Partial Public Class Bfun
                     Err.Raise(1)
                 Else
                     If refdtCost.Rows.Count <= 0 Then
+                    ElseIf fun_配組活動_處理(DB, refdtCost, refdtItemGroup, refdtItem, refdt贈品, byLang, errMessage) = False Then
+                        Err.Description = errMessage
+                        Err.Raise(1)
                     End If
                 End If
 

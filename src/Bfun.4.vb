@@ -546,6 +546,9 @@ Partial Public Class Bfun
                 Else
                     If refdtCost.Rows.Count <= 0 Then
                         '沒有計算套數
+                    ElseIf fun_配組活動_處理(DB, refdtCost, refdtItemGroup, refdtItem, refdt贈品, byLang, errMessage) <> True Then
+                        Err.Description = errMessage
+                        Err.Raise(1)
                     End If
                 End If
             End If
@@ -559,6 +562,9 @@ Partial Public Class Bfun
                 Else
                     If refdtCost.Rows.Count <= 0 Then
                         '沒有計算套數
+                    ElseIf fun_配組活動_處理(DB, refdtCost, refdtItemGroup, refdtItem, refdt贈品, byLang, errMessage) <> True Then
+                        Err.Description = errMessage
+                        Err.Raise(1)
                     End If
                 End If
             End If
