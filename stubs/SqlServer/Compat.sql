@@ -1,0 +1,31 @@
+-- Part of the SQL Server stand-in: SQL Server's functions and operators that the project's T-SQL uses,
+-- created in each database when the stand-in opens a connection (idempotent). One definition a name.
+SELECT pg_advisory_xact_lock(20261215);
+CREATE OR REPLACE FUNCTION isnull(anycompatible, anycompatible) RETURNS anycompatible LANGUAGE sql IMMUTABLE AS 'SELECT coalesce($1, $2)';
+CREATE OR REPLACE FUNCTION len(text) RETURNS int LANGUAGE sql IMMUTABLE AS 'SELECT length(rtrim($1))';
+CREATE OR REPLACE FUNCTION charindex(text, text) RETURNS int LANGUAGE sql IMMUTABLE AS 'SELECT strpos($2, $1)';
+CREATE OR REPLACE FUNCTION isnumeric(text) RETURNS int LANGUAGE sql IMMUTABLE
+  AS $$SELECT CASE WHEN $1 ~ '^\s*[-+]?(\d+\.?\d*|\.\d+)([eE][-+]?\d+)?\s*$' THEN 1 ELSE 0 END$$;
+CREATE OR REPLACE FUNCTION isnumeric(numeric) RETURNS int LANGUAGE sql IMMUTABLE AS 'SELECT CASE WHEN $1 IS NULL THEN 0 ELSE 1 END';
+-- datepart(weekday, 'yyyy/MM/dd') with DATEFIRST 7: Sunday = 1.
+CREATE OR REPLACE FUNCTION datepart(text, text) RETURNS int LANGUAGE sql IMMUTABLE AS $$
+  SELECT CASE $1 WHEN 'weekday' THEN extract(dow FROM $2::timestamp)::int + 1
+                 WHEN 'dw' THEN extract(dow FROM $2::timestamp)::int + 1
+                 ELSE date_part(CASE $1 WHEN 'yy' THEN 'year' WHEN 'mm' THEN 'month' WHEN 'dd' THEN 'day' ELSE $1 END, $2::timestamp)::int END$$;
+CREATE OR REPLACE FUNCTION space(int) RETURNS text LANGUAGE sql IMMUTABLE AS $$SELECT repeat(' ', $1)$$;
+CREATE OR REPLACE FUNCTION str(float8, int DEFAULT 10, int DEFAULT 0) RETURNS text LANGUAGE sql IMMUTABLE
+  AS $$SELECT lpad(round($1::numeric, $3)::text, $2)$$;
+CREATE OR REPLACE FUNCTION datalength(bytea) RETURNS int LANGUAGE sql IMMUTABLE AS 'SELECT octet_length($1)';
+CREATE OR REPLACE FUNCTION datalength(text) RETURNS int LANGUAGE sql IMMUTABLE AS 'SELECT octet_length($1)';
+CREATE OR REPLACE FUNCTION round(float8, int) RETURNS float8 LANGUAGE sql IMMUTABLE AS 'SELECT round($1::numeric, $2)::float8';
+-- + joins strings.
+DO $$ BEGIN
+  CREATE OPERATOR + (LEFTARG = text, RIGHTARG = text, FUNCTION = textcat);
+EXCEPTION WHEN duplicate_function THEN NULL; END $$;
+-- = and <> on text as SQL Server's usual collation compares: case and trailing spaces do not count.
+CREATE OR REPLACE FUNCTION ci_eq(varchar, varchar) RETURNS bool LANGUAGE sql IMMUTABLE AS 'SELECT lower(rtrim($1)) = lower(rtrim($2))';
+CREATE OR REPLACE FUNCTION ci_ne(varchar, varchar) RETURNS bool LANGUAGE sql IMMUTABLE AS 'SELECT lower(rtrim($1)) <> lower(rtrim($2))';
+DO $$ BEGIN
+  CREATE OPERATOR = (LEFTARG = varchar, RIGHTARG = varchar, FUNCTION = ci_eq, COMMUTATOR = =, NEGATOR = <>);
+  CREATE OPERATOR <> (LEFTARG = varchar, RIGHTARG = varchar, FUNCTION = ci_ne, COMMUTATOR = <>, NEGATOR = =);
+EXCEPTION WHEN duplicate_function THEN NULL; END $$;
