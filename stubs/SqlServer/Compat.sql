@@ -29,3 +29,15 @@ DO $$ BEGIN
   CREATE OPERATOR = (LEFTARG = varchar, RIGHTARG = varchar, FUNCTION = ci_eq, COMMUTATOR = =, NEGATOR = <>);
   CREATE OPERATOR <> (LEFTARG = varchar, RIGHTARG = varchar, FUNCTION = ci_ne, COMMUTATOR = <>, NEGATOR = =);
 EXCEPTION WHEN duplicate_function THEN NULL; END $$;
+-- Text compared with a number: the text is converted to the number, as SQL Server does.
+DO $$ DECLARE o text; n text; BEGIN
+  FOREACH o IN ARRAY ARRAY['=', '<>', '<', '>', '<=', '>='] LOOP
+    n := CASE o WHEN '=' THEN 'eq' WHEN '<>' THEN 'ne' WHEN '<' THEN 'lt' WHEN '>' THEN 'gt' WHEN '<=' THEN 'le' ELSE 'ge' END;
+    EXECUTE format('CREATE OR REPLACE FUNCTION tn_%s(varchar, numeric) RETURNS bool LANGUAGE sql IMMUTABLE AS ''SELECT $1::numeric %s $2''', n, o);
+    EXECUTE format('CREATE OR REPLACE FUNCTION nt_%s(numeric, varchar) RETURNS bool LANGUAGE sql IMMUTABLE AS ''SELECT $1 %s $2::numeric''', n, o);
+    BEGIN
+      EXECUTE format('CREATE OPERATOR %s (LEFTARG = varchar, RIGHTARG = numeric, FUNCTION = tn_%s)', o, n);
+      EXECUTE format('CREATE OPERATOR %s (LEFTARG = numeric, RIGHTARG = varchar, FUNCTION = nt_%s)', o, n);
+    EXCEPTION WHEN duplicate_function THEN NULL; END;
+  END LOOP;
+END $$;

@@ -109,7 +109,13 @@ Namespace DrareLix
                     Using c As New NpgsqlCommand(st.Sql, pg)
                         c.CommandTimeout = CommandTimeout
                         For i = 0 To Parameters.Values.Count - 1
-                            If st.Sql.Contains("@p" & i) Then c.Parameters.AddWithValue("p" & i, Parameters.Values(i))
+                            If Not st.Sql.Contains("@p" & i) Then Continue For
+                            ' Text goes as varchar, so that Compat.sql's = and <> for varchar compare it.
+                            If TypeOf Parameters.Values(i) Is String Then
+                                c.Parameters.AddWithValue("p" & i, NpgsqlTypes.NpgsqlDbType.Varchar, Parameters.Values(i))
+                            Else
+                                c.Parameters.AddWithValue("p" & i, Parameters.Values(i))
+                            End If
                         Next
                         If st.IsQuery AndAlso result Is Nothing Then
                             Using r = c.ExecuteReader()
