@@ -228,16 +228,21 @@ Namespace DrareLix
                 MyBase.ExplicitVisit(node)
                 Dim u = node.UpdateSpecification
                 If u.FromClause Is Nothing OrElse u.FromClause.TableReferences.Count <> 1 Then Return
+                Dim sets = String.Join(", ", u.SetClauses.Cast(Of AssignmentSetClause).Select(
+                    Function(s) s.Column.MultiPartIdentifier.Identifiers.Last().Value & " = " & Render(s.NewValue)))
                 Dim j = TryCast(u.FromClause.TableReferences(0), QualifiedJoin)
-                If j Is Nothing Then Return
+                If j Is Nothing Then
+                    ' UPDATE a SET a.x=... FROM T a [WHERE w]
+                    Whole = "UPDATE " & Render(u.FromClause.TableReferences(0)) & " SET " & sets &
+                        If(u.WhereClause Is Nothing, "", " " & Render(u.WhereClause))
+                    Return
+                End If
                 Dim joins As New List(Of QualifiedJoin)
                 While TypeOf j.FirstTableReference Is QualifiedJoin
                     joins.Insert(0, j)
                     j = DirectCast(j.FirstTableReference, QualifiedJoin)
                 End While
-                Dim sb As New StringBuilder("UPDATE " & Render(j.FirstTableReference) & " SET ")
-                sb.Append(String.Join(", ", u.SetClauses.Cast(Of AssignmentSetClause).Select(
-                    Function(s) s.Column.MultiPartIdentifier.Identifiers.Last().Value & " = " & Render(s.NewValue))))
+                Dim sb As New StringBuilder("UPDATE " & Render(j.FirstTableReference) & " SET " & sets)
                 sb.Append(" FROM " & Render(j.SecondTableReference))
                 For Each jj In joins
                     sb.Append(" " & Render(EndOf(jj.FirstTableReference), EndOf(jj)))
