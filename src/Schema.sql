@@ -371,7 +371,21 @@ CREATE TABLE TBA164 (
 
 CREATE TABLE TBA165 (
     A01 varchar(255),
-    C14 varchar(255)
+    C01 varchar(255),
+    C02 decimal(18,4),
+    C03 varchar(255),
+    C04 decimal(18,4),
+    C05 varchar(255),
+    C06 decimal(18,4),
+    C07 varchar(255),
+    C08 decimal(18,4),
+    C09 varchar(255),
+    C10 decimal(18,4),
+    C14 decimal(18,4),
+    C17 varchar(255),
+    C18 decimal(18,4),
+    C19 decimal(18,4),
+    C20 decimal(18,4)
 );
 
 CREATE TABLE TBA166 (
@@ -504,7 +518,7 @@ CREATE TABLE TBB009AR (
 CREATE TABLE TBB009CT (
     A01 varchar(255),
     C01 varchar(255),
-    C02 varchar(255),
+    C02 decimal(18,4),
     C03 varchar(255),
     C08 varchar(255),
     C43 varchar(255)
@@ -1241,7 +1255,8 @@ CREATE TABLE TBB101 (
 CREATE TABLE TBB102 (
     A01 varchar(255),
     A02 varchar(255),
-    C01 decimal(18,4)
+    C01 decimal(18,4),
+    C02 varchar(255)
 );
 
 CREATE TABLE TBB102DEPT (
@@ -1252,7 +1267,10 @@ CREATE TABLE TBB102DEPT (
 );
 
 CREATE TABLE TBB102Un (
-    A01 varchar(255)
+    A01 varchar(255),
+    A02 varchar(255),
+    C01 decimal(18,4),
+    C02 varchar(255)
 );
 
 CREATE TABLE TBB103 (
@@ -1260,7 +1278,7 @@ CREATE TABLE TBB103 (
     A02 varchar(255),
     C03 varchar(255),
     C04 varchar(255),
-    C08 varchar(255),
+    C08 decimal(18,4),
     C09 varchar(255)
 );
 
