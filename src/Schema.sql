@@ -144,18 +144,18 @@ CREATE TABLE TBA011 (
     C17 varchar(255),
     C27 varchar(255),
     C30 varchar(255),
-    C32 varchar(255),
+    C32 decimal(18,4),
     C34 decimal(18,4),
     C35 varchar(255),
-    C36 varchar(255),
-    C37 varchar(255),
+    C36 decimal(18,4),
+    C37 decimal(18,4),
     C38 varchar(255),
     C39 varchar(255),
     C43 varchar(255),
     C46 varchar(255),
     C48 varchar(255),
-    C49 varchar(255),
-    C50 varchar(255),
+    C49 decimal(18,4),
+    C50 decimal(18,4),
     C51 varchar(255),
     C56 varchar(255),
     C66 varchar(255)
@@ -166,7 +166,7 @@ CREATE TABLE TBA011GRIT (
     C01 varchar(255),
     C02 decimal(18,4),
     C03 varchar(255),
-    C04 varchar(255)
+    C04 decimal(18,4)
 );
 
 CREATE TABLE TBA011GRSA (
@@ -174,7 +174,7 @@ CREATE TABLE TBA011GRSA (
     C01 varchar(255),
     C02 varchar(255),
     C03 varchar(255),
-    C04 varchar(255)
+    C04 decimal(18,4)
 );
 
 CREATE TABLE TBA011PrTyX (
@@ -317,7 +317,7 @@ CREATE TABLE TBA140 (
 
 CREATE TABLE TBA151 (
     A01 varchar(255),
-    C02 varchar(255),
+    C02 decimal(18,4),
     C03 varchar(255),
     C05 varchar(255),
     C09 varchar(255)
@@ -498,7 +498,7 @@ CREATE TABLE TBB009 (
     C58 varchar(255),
     C59 varchar(255),
     C61 decimal(18,4),
-    C63 varchar(255)
+    C63 decimal(18,4)
 );
 
 CREATE TABLE TBB009AC (
@@ -511,7 +511,7 @@ CREATE TABLE TBB009AC (
 CREATE TABLE TBB009AR (
     A01 varchar(255),
     A03 varchar(255),
-    C01 varchar(255),
+    C01 decimal(18,4),
     C02 decimal(18,4)
 );
 
@@ -636,7 +636,7 @@ CREATE TABLE TBB009Q (
     C35 decimal(18,4),
     C36 decimal(18,4),
     C37 varchar(255),
-    C38 decimal(18,4),
+    C38 varchar(255),
     C39 varchar(255),
     C40 varchar(255),
     C41 varchar(255),
@@ -656,7 +656,7 @@ CREATE TABLE TBB009Q (
     C55 varchar(255),
     C56 varchar(255),
     C57 varchar(255),
-    C58 varchar(255),
+    C58 decimal(18,4),
     C59 varchar(255),
     C60 varchar(255),
     C61 decimal(18,4),
