@@ -371,8 +371,9 @@ CREATE TABLE TBA164 (
 
 CREATE TABLE TBA165 (
     A01 varchar(255),
-    C01 varchar(255),
-    C02 decimal(18,4),
+    A02 varchar(255),
+    C01 decimal(18,4),
+    C02 varchar(255),
     C03 varchar(255),
     C04 decimal(18,4),
     C05 varchar(255),
