@@ -33,9 +33,10 @@ Namespace DrareLix
         ''' <summary>Every name as the SQL has written it (lower case -> written), for result column names.</summary>
         Private ReadOnly Written As New System.Collections.Concurrent.ConcurrentDictionary(Of String, String)
 
-        ''' <summary>SQL Server type names -> PostgreSQL; Nothing keeps the name.</summary>
+        ''' <summary>SQL Server type names -> PostgreSQL; Nothing keeps the name. Fixed-length text becomes varchar:
+        ''' trailing spaces do not count in = anyway, and char against varchar would find no single operator.</summary>
         Private ReadOnly TypeNames As New Dictionary(Of SqlDataTypeOption, String) From {
-            {SqlDataTypeOption.NVarChar, "varchar"}, {SqlDataTypeOption.NChar, "char"},
+            {SqlDataTypeOption.NVarChar, "varchar"}, {SqlDataTypeOption.NChar, "varchar"}, {SqlDataTypeOption.Char, "varchar"},
             {SqlDataTypeOption.NText, "text"}, {SqlDataTypeOption.Text, "text"},
             {SqlDataTypeOption.Image, "bytea"}, {SqlDataTypeOption.VarBinary, "bytea"}, {SqlDataTypeOption.Binary, "bytea"},
             {SqlDataTypeOption.DateTime, "timestamp"}, {SqlDataTypeOption.SmallDateTime, "timestamp"}, {SqlDataTypeOption.DateTime2, "timestamp"},
