@@ -140,7 +140,7 @@ CREATE TABLE TBA011 (
     C06 varchar(255),
     C07 varchar(255),
     C09 varchar(255),
-    C10 varchar(255),
+    C10 decimal(18,4),
     C17 varchar(255),
     C27 varchar(255),
     C30 varchar(255),
