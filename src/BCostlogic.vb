@@ -527,6 +527,7 @@ Public Class BCostlogic
                     strSQL &= " inner join " & strJOIN & " d on b.C04=d.itemcode)"
                     strSQL &= " where a.C09 ='T'"
                     strSQL &= " and c.A01 =" & DB.sqlstr(by_銷售單號)
+                    strSQL &= " group by a.C03"
                     dtM = DB.GetDataTable(DB, strSQL, final_str)
                     If final_str.Trim <> "" Then
                         Err.Description = final_str
