@@ -293,7 +293,7 @@ Partial Public Class Bfun
 
                         '取得使用次數
                         '2021.05.10 修正使用商品件數算法。
-                        BuyQty = refdtItem.AsEnumerable.Where(Function(row) Trim(row.Item("DisType")) <> "G").Where(Function(row) Trim(row.Item("C01")) = strType).Sum(Function(row) CDBL_X(row.Item("C02")))
+                        BuyQty = refdtItem.AsEnumerable.Where(Function(row) Trim(row.Item("DisType")) <> "G").Where(Function(row) Trim(row.Item(If(Trim(dtTemp.Rows(ii).Item("C01")) = "B", "kindid", "C01"))) = strType).Sum(Function(row) CDBL_X(row.Item("C02")))
 
                         '從最少的組數為組數
                         '計算商品可折組數
@@ -362,7 +362,7 @@ Partial Public Class Bfun
                                                 strC01Name = Trim(refdtItem.Rows(i).Item("C01Name") & "")
                                                 strMsg = "【配組活動:單價】" & strC01Name & " 原單價:" & Fun_Days.FormatRound(DB, refdtItem.Rows(i).Item("DefAmt"), False, False)
                                                 If Fun_Days.Trim(refdtItem.Rows(i).Item("DisType")) = "" Then
-                                                    If Fun_Days.Trim(refdtItem.Rows(i).Item("C01")) = strType.Trim Then
+                                                    If Fun_Days.Trim(refdtItem.Rows(i).Item(If(Trim(dtTemp.Rows(ij).Item("C01")) = "B", "kindid", "C01"))) = strType.Trim Then
                                                         If CDBL_X(refdtItem.Rows(i).Item("C02")) > sumQty Then
                                                             '有剩餘
                                                             Type12 = CDBL_X(refdtItem.Rows(i).Item("C02")) - sumQty

@@ -35,9 +35,9 @@ Partial Public Class Bfun
             su_折扣說明 = ""
             Dim i明細筆數 As Integer
             For Each dr_單 As DataRow In refdt_紅藍配_單.Rows
-                ' Counts the item lines whose C06 equals this promotion's A01; only such
-                ' promotions get discounts and gift rows.
-                i明細筆數 = refdtItem.AsEnumerable().Where(Function(drItem) drItem("C06").ToString = dr_單("A01").ToString).Count()
+                ' Counts the item lines not yet discounted; once none is left, this and every later
+                ' promotion are skipped.
+                i明細筆數 = refdtItem.AsEnumerable().Where(Function(drItem) drItem("DisType").ToString = "").Count()
                 If fun_App1.CDBL_X(i明細筆數) > 0 Then
                     '-----
                     Dim dt_side As New DataTable
