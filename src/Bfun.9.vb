@@ -51,12 +51,12 @@ Partial Public Class Bfun
 
             If Not s贈品1.Trim = "" Or Not s贈品2.Trim = "" Or Not s贈品3.Trim = "" Then
                 For i = 0 To refdtItem.Rows.Count - 1
-                    ' Only rows not yet marked by another promotion are tagged. "F" marks the
-                    ' whole-order gift discount.
+                    ' Only rows not yet marked by another promotion are tagged, "E" as the item gift
+                    ' handler does: the next reset deletes "F" rows.
                     If refdtItem.Rows(i)("DisType") = "" Then
                         s品名 = Fun_Days.Trim(refdtItem.Rows(i)("C01Name") & "")
                         s說明 = "【" & s折扣類型 & "折扣】(送贈品)" & s品名
-                        refdtItem.Rows(i)("DisType") = "F"
+                        refdtItem.Rows(i)("DisType") = "E"
                         refdtItem.Rows(i)("C11") = s說明 & "折扣編號:" & s活動單號
                     End If
                 Next

@@ -63,10 +63,10 @@ Partial Public Class Bfun
             s減化項目 = refdtCost.Rows(0).Item("C01") & ""
             Select Case s金額
                 Case "A"
-                    db項目數量金額 = refdtItem.AsEnumerable.Where(Function(c) Fun_Days.Trim(c.Item("C01") & "") = s減化項目).Sum(Function(d) fun_App1.CDBL_X(d.Item("DefAmt")) * fun_App1.CDBL_X(d.Item("C02")))
-                    db項目_折扣後金額 = refdtItem.AsEnumerable.Where(Function(c) Fun_Days.Trim(c.Item("C01") & "") = s減化項目).Sum(Function(d) fun_App1.CDBL_X(d.Item("C04")))
-                    ' This is the ratio of list value to current value for lines whose C01 matches
-                    ' the promotion item. For example, 300 / 250 gives 1.2.
+                    db項目數量金額 = refdtItem.AsEnumerable.Where(Function(c) Fun_Days.Trim(c.Item("DisType") & "") = "").Sum(Function(d) fun_App1.CDBL_X(d.Item("DefAmt")) * fun_App1.CDBL_X(d.Item("C02")))
+                    db項目_折扣後金額 = refdtItem.AsEnumerable.Where(Function(c) Fun_Days.Trim(c.Item("DisType") & "") = "").Sum(Function(d) fun_App1.CDBL_X(d.Item("C04")))
+                    ' This is the ratio of list value to current value for the lines not yet
+                    ' discounted. For example, 300 / 250 gives 1.2.
                     db折數 = fun_App1.CDBL_X(db項目數量金額) / fun_App1.CDBL_X(db項目_折扣後金額)
                     db折扣後金額 = Fun_Days.RoundS(s減化項目 * db折數 - db_減化金額, DB.intRound)
                     ' The pool is floored at zero, so a deduction larger than the scaled value
