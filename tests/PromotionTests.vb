@@ -193,4 +193,22 @@ Public Class PromotionTests
         Priced(t, "Y1", 45, 90, "E")
     End Sub
 
+    <Fact>
+    Public Sub WholeSale_TotalPrice_And_GiftsKeepTheBoughtLinesOnRecalculation()
+        ' all lines for 250 once the sale reaches 300: 50 off, taken from the first line
+        Dim DB = NewDb("A", "A", "F", "P1")
+        Tier(DB, "P1", 300, "A", "C", 250)
+        Dim t = Sale("X1 K1 2 100", "Y1 K2 2 60")
+        Run(DB, t)
+        Assert.Equal(150.0, CDbl(Row(t, "X1")("C04")))
+        Assert.Equal(120.0, CDbl(Row(t, "Y1")("C04")))
+        ' a gift for the whole sale; the sale worked out again still has its lines
+        DB.objCmd.CommandText = "update TBA165 set C03='G', C05='GIFT1', C06=1" : DB.objCmd.ExecuteNonQuery()
+        Dim g = Gifts()
+        Run(DB, t, g)
+        Run(DB, t, g)
+        Assert.Equal(2, t.Rows.Count)
+        Assert.Equal("GIFT1", g.Rows(0)("C01"))
+    End Sub
+
 End Class
