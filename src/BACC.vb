@@ -1165,7 +1165,7 @@ Public Class BACC
                     ElseIf CDBL_X(dtR.Rows(0)("服務收入")) <> 0 Then
                         STR訂金1 = DB.puAC_Ce_服務收入
                     ElseIf CDBL_X(dtR.Rows(0)("運費")) <> 0 Then
-                        STR訂金1 = DB.puAC_Ce_銷貨運費
+                        STR訂金1 = DB.puAC_Ce_運費收入
                     Else
                         STR訂金1 = DB.puAC_Ce_銷貨收入
                     End If
