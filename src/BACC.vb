@@ -333,8 +333,8 @@ Public Class BACC
                 SQL += DB.sqlstr(DB.puACC_InCode_整批收款) & ","
                 SQL += DB.sqlstr(str收款單號) & ","
                 SQL += DB.sqlstr("S") & "," 'Sys
-                SQL += DB.sqlstr(System.DateTime.Now.ToString("yyyy/MM/dd hh:mm:ss", System.Globalization.CultureInfo.InvariantCulture)) & "," '系統日期,
-                SQL += DB.sqlstr(System.DateTime.Now.ToString("yyyy/MM/dd hh:mm:ss", System.Globalization.CultureInfo.InvariantCulture)) & "," '系統日期,
+                SQL += DB.sqlstr(System.DateTime.Now.ToString("yyyy/MM/dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture)) & "," '系統日期,
+                SQL += DB.sqlstr(System.DateTime.Now.ToString("yyyy/MM/dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture)) & "," '系統日期,
                 SQL += DB.sqlstr(by登入者) & "," ' C23
                 SQL += DB.sqlstr(by登入者) & "," ' C24
                 strA = Left(stradd備註, 250)
@@ -415,8 +415,8 @@ Public Class BACC
             SQL += DB.sqlstr(by來源單號) & ","
 
             SQL += DB.sqlstr("S") & "," 'Sys 資料建立分類 S=System A=ADD E=Edit
-            SQL += DB.sqlstr(System.DateTime.Now.ToString("yyyy/MM/dd hh:mm:ss", System.Globalization.CultureInfo.InvariantCulture)) & "," '系統日期,
-            SQL += DB.sqlstr(System.DateTime.Now.ToString("yyyy/MM/dd hh:mm:ss", System.Globalization.CultureInfo.InvariantCulture)) & "," '系統日期,
+            SQL += DB.sqlstr(System.DateTime.Now.ToString("yyyy/MM/dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture)) & "," '系統日期,
+            SQL += DB.sqlstr(System.DateTime.Now.ToString("yyyy/MM/dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture)) & "," '系統日期,
             SQL += DB.sqlstr(by登入者) & "," ' C17
             SQL += DB.sqlstr(by登入者) & "," ' C18
             SQL += DB.sqlstr(by備註) & ","
@@ -702,8 +702,8 @@ Public Class BACC
             SQL += "'S'" & ","
             SQL += DB.sqlstr(by來源單據) & "," 'C17來源單據
             SQL += DB.sqlstr(by來源單號) & "," 'C18來源單號.訂單單號.銷售單號.請按主檔
-            SQL += DB.sqlstr(System.DateTime.Now.ToString("yyyy/MM/dd hh:mm:ss", System.Globalization.CultureInfo.InvariantCulture)) & "," '系統日期,
-            SQL += DB.sqlstr(System.DateTime.Now.ToString("yyyy/MM/dd hh:mm:ss", System.Globalization.CultureInfo.InvariantCulture)) & "," '系統日期,
+            SQL += DB.sqlstr(System.DateTime.Now.ToString("yyyy/MM/dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture)) & "," '系統日期,
+            SQL += DB.sqlstr(System.DateTime.Now.ToString("yyyy/MM/dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture)) & "," '系統日期,
             SQL += DB.sqlstr(by登入者) & "," ' C21
             SQL += DB.sqlstr(by登入者) & "," ' C22
             If Fun_Days.Trim(by摘要) <> "" Then
