@@ -70,6 +70,14 @@ Public Class AccountingTests
         Assert.Equal(1500, N(db, "select C08 from TBB161 where C19='R1' and C11='E'"))
         Assert.True(acc.fun_傳票_收款_Add(db, "R2", "A", vno, "U1", msg), msg)
         Assert.Equal("1101 a 800;1124 b 800;", Lines(db, vno))
+        ' Advance receipts, expenses as their own lines (their accounts exist), extra credits, returns.
+        X(db, "insert into TBB100 (A01,C01,C02,C03,C04,C05,C06,C08,C09,C10,C11,C12,C13,C14,C15) values ('R3','2026/12/11',0,0,0,'','','A','收款',300,0,100,0,50,200)",
+          "insert into TBB101 (A01,A02,C01,C02,C03,C04,C05,C06) values ('R3',1,'S3','CU2',550,'A','','00001')",
+          "insert into TBB102 (A01,A02,C01,C02) values ('R3','6201',200,'運費'),('R3','6202',100,'手續費')",
+          "insert into TBB102Un (A01,A02,C01,C02) values ('R3','7101',50,'其他')",
+          "insert into TBA140 (A01,C01) values ('6201','運費'),('6202','手續費')")
+        Assert.True(acc.fun_傳票_收款_Add(db, "R3", "A", vno, "U1", msg), msg)
+        Assert.Equal("2207 a 200;6201 a 200;6202 a 100;7101 b 50;2171 a 100;1123 b 550;", Lines(db, vno))
         ' A remittance to a bank with no ledger account is refused.
         X(db, "update TBB100 set C04=100,C05='B09' where A01='R2'")
         Assert.False(acc.fun_傳票_收款_Add(db, "R2", "A", vno, "U1", msg))
