@@ -158,15 +158,18 @@ Public Class AccountingTests
         Order(db, "L1", 1050, 50, "00002")
         Order(db, "L2", 400, 0, "00001")
         Dim acc As New BACC
+        ' As its callers do: in a transaction, the receipt and then its voucher.
+        db.objCmd.Transaction = db.Cn.BeginTransaction()
         Assert.True(acc.PRO_MONEY1_訂單訂金(db, "L1", r1, "2026/12/10", "0", "訂金", msg), msg)
+        Assert.True(acc.fun_傳票_收款_Add(db, r1, "A", vno, "U1", msg), msg)
+        db.objCmd.Transaction.Commit()
+        db.objCmd.Transaction = Nothing
+        Assert.Equal("1101 a 1050;1124 b 1050;", Lines(db, vno))
         Assert.True(acc.PRO_MONEY1_訂單訂金(db, "L2", r2, "2026/12/11", "0", "訂金", msg), msg)
         Assert.Equal(1050, N(db, "select C92 from TBB009L where A01='L1'"))
         Assert.Equal(400, N(db, "select C92 from TBB009L where A01='L2'"))
         Assert.Equal(400, N(db, $"select C02 from TBB100 where A01='{r2}' and C01='2026/12/11'"))
         Assert.Equal(400, N(db, $"select C03 from TBB101 where A01='{r2}' and C01='L2' and C04='C' and C06='00001'"))
-        ' As its callers do, the receipt's voucher follows.
-        Assert.True(acc.fun_傳票_收款_Add(db, r1, "A", vno, "U1", msg), msg)
-        Assert.Equal("1101 a 1050;1124 b 1050;", Lines(db, vno))
         ' A deposit already collected is not collected again.
         Assert.False(acc.PRO_MONEY1_訂單訂金(db, "L1", r1, "2026/12/12", "0", "訂金", msg))
         Assert.Contains("L1", msg)
