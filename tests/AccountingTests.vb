@@ -1,7 +1,8 @@
 ' Accounting jobs J10-J17, J50, J54 (BACC, Bislogic), each from its public call on a new database.
-Friend Module AcctData
+' Data helpers of the accounting and count-card tests, as a base class so that no names reach the namespace.
+Public MustInherit Class AcctTestBase
     ' A new database with accounting on (TBA001M.C836) and ledger codes in TBA001M and TBB009AC.
-    Friend Function NewDb() As ClassDB
+    Protected Shared Function NewDb() As ClassDB
         Dim db = TestDb.Open(TestDb.NewDatabase())
         X(db, "insert into TBA001M (C836,C821,C822,C823,C824,C825,C826,C827,C829,C830,C831,C832,C833,C855,C856,C858,C862,C870,C935,C945)" &
               " values ('A','4101','2204','2205','2208','6101','6102','2206','4102','4103','4104','1123','2171','6103','6200','1121','1101','2207','4105','B')",
@@ -12,23 +13,23 @@ Friend Module AcctData
         Return db
     End Function
 
-    Friend Sub X(db As ClassDB, ParamArray sql() As String)
+    Protected Shared Sub X(db As ClassDB, ParamArray sql() As String)
         For Each s In sql
             db.objCmd.CommandText = s
             db.objCmd.ExecuteNonQuery()
         Next
     End Sub
 
-    Friend Function V(db As ClassDB, sql As String) As String
+    Protected Shared Function V(db As ClassDB, sql As String) As String
         Return db.GetData(db, sql)
     End Function
 
-    Friend Function N(db As ClassDB, sql As String) As Double
+    Protected Shared Function N(db As ClassDB, sql As String) As Double
         Return Val(V(db, sql))
     End Function
 
-    ' The lines of voucher v as "account debit/credit amount" joined by ";", checking that debits equal credits.
-    Friend Function Lines(db As ClassDB, vno As String) As String
+    ' The lines of voucher vno as "account debit/credit amount" joined by ";", checking that debits equal credits.
+    Protected Shared Function Lines(db As ClassDB, vno As String) As String
         Dim msg = "", s = ""
         Dim dr, cr As Double
         For Each r As DataRow In db.GetDataTable(db, $"select C01,C02,C03 from TBB155 where A01='{vno}' order by A02", msg).Rows
@@ -38,9 +39,10 @@ Friend Module AcctData
         Assert.Equal(dr, cr)
         Return s
     End Function
-End Module
+End Class
 
 Public Class AccountingTests
+    Inherits AcctTestBase
     ' A sale S (TBB009) dated d with the given totals, and one payment line.
     Private Shared Sub Sale(db As ClassDB, s As String, d As String, c10 As Integer, c36 As Integer, c31 As Integer, c32 As Integer, order As String, pay As String)
         X(db, "insert into TBB009 (A01,A02,C01,C04,C10,C11,C14,C15,C25,C26,C30,C31,C32,C33,C35,C36,C37,C38,C43,C47,C49,C51,C63)" &

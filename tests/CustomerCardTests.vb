@@ -1,5 +1,6 @@
 ' Customers and count-cards J51-J53 (Bislogic), each from its public call on a new database.
 Public Class CustomerCardTests
+    Inherits AcctTestBase
     Private Shared Function CardDb() As ClassDB
         Dim db = NewDb()
         X(db, "insert into TBA015 (A01,C01) values ('K1','十次卡')",
