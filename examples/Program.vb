@@ -1,5 +1,6 @@
 ' Opens the company database named on the command line (OLE DB connection string), prints a few of the
-' settings ClassDB loads and the next customer and sales document numbers, and closes.
+' settings ClassDB loads and the next customer and sales document numbers, and closes. A second argument
+' names a SQL file (src/Schema.sql for a new database) that is run first.
 Module Program
     Function Main(args As String()) As Integer
         Dim DB As New ClassDB(args(0))
@@ -7,6 +8,10 @@ Module Program
         If Not DB.Open(msg) Then
             Console.WriteLine("Open failed: " & msg)
             Return 1
+        End If
+        If args.Length > 1 Then
+            DB.objCmd.CommandText = IO.File.ReadAllText(args(1))
+            DB.objCmd.ExecuteNonQuery()
         End If
         Console.WriteLine("intRound      " & DB.intRound)
         Console.WriteLine("intRound_金額 " & DB.intRound_金額)
