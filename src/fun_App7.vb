@@ -126,7 +126,7 @@ Module fun_App7
             ' from an earlier run.
             SQL = " drop table " & Ft_Tb(DB.PubDBType, "TBB005Up_20180702")
             sbSql.AppendLine(SQL)
-            fun_TQL.Exec_Sql(DB, sbSql)
+            fun_TQL.Exec_Sql(DB, sbSql, 0, False, "")
             '**************************
             sbSql.Clear()
             ' Open sales-order quantity per item and warehouse (b.C63), taken only from lines
