@@ -360,7 +360,7 @@ Public Class Business
                 '總金額取整後的差額，以差額項目補一筆明細
                 If CDbl(mdec未稅報價) <> 0 Then
 
-                    SQL = " select Top 1 A03 from " & Ft_Tb(DB.PubDBType, "TBB010Q_170808") & " order by A03"
+                    SQL = " select Top 1 A03 from " & Ft_Tb(DB.PubDBType, "TBB010Q_170808") & " order by A03 desc"
                     mNowTime = DB.GetData(DB, SQL, False)
                     If Not IsNumeric(mNowTime) Then
                         mNowTime = "1"
@@ -390,6 +390,7 @@ Public Class Business
 
                     SQL += DB.sqlstr("100", True) & ","        '折扣%
 
+                    SQL += DB.sqlstr("", False) & ","
                     SQL += DB.sqlstr("", False) & ","
                     SQL += DB.sqlstr("", False) & ","
                     SQL += DB.sqlstr("", False) & ","
