@@ -322,9 +322,15 @@ Public Class SalesTests
         Dim biz As New Business
         Assert.True(biz.pubCustOrderIn_getTBB005(db, items, stock, err), err)
         Assert.Equal("K1,W1,4,4,0;K1,W2,0,0,1;P1,W1,10,10,3;P1,W2,1,1,5", Lines(stock.Select("", "ItemCode,WhID").CopyToDataTable()))
+        Dim items4 = items.Copy()
+        Assert.True(biz.pubItemAllotP4(items4, orders, stock, ""))
+        Assert.Equal("Kit,4,1;Part,10,8", Lines(items4.DefaultView.ToTable(False, "C01Name", "Qty", "PurQty")))
         Assert.True(biz.pubItemAllotP3(items, orders, stock, ""))
         Assert.Equal("Kit,4,3,0,1;Part{缺2},10,10,3,8", Lines(items.DefaultView.ToTable(False, "C01Name", "Qty", "intYes", "intState", "PurQty")))
         Assert.Equal(3D, CDec(orders.Rows(0)("intState")))
+        db.PuC703 = "B"
+        Assert.True(biz.pubCustOrderIn_getTBB005(db, items, stock, err), err)
+        Assert.Equal("P1,P1", String.Join(",", stock.Select("", "ItemCode").Select(Function(r) r("ItemCode"))))
     End Sub
 
 End Class
