@@ -288,7 +288,7 @@ Public Class SalesTests
             Dim f = s.Split(","c)
             Put(db, "TBB009", "A01=" & f(0), "A02=A", "C43=" & f(1), "C01=" & f(2), "C02=" & f(3), "C10=" & f(4), "C11=" & f(5), "C48=" & f(6))
             If f(7).Contains("P") Then Put(db, "TBB011", "A01=" & f(0), "A02=A", "A03=1", "C01=P1", "C02=1")
-            If f(7).Contains("S") Then Put(db, "TBB010", "A01=" & f(0), "A02=A", "A03=1", "C01=V1", "C02=1")
+            If f(7).Contains("S") Then Put(db, "TBB010", "A01=" & f(0), "A02=A", "A03=1", "C01=V1")
         Next
         Dim biz As New Business, dt As New DataTable, err = "", got As New List(Of String)
         For Each k In {"A", "B", "C"}
