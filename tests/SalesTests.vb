@@ -165,13 +165,14 @@ Public Class SalesTests
         Assert.Equal("15.15,14.85,30", Lines(db, "select C10,C11,C15 from TBB009L where A01='" & no & "'"))
     End Sub
 
-    ' J5 refusals, before any stock is posted: a quotation already converted, a deposit on a closed date.
+    ' J5 refusals, before any stock is posted: a quotation already converted, a deposit on a closed date or above the total.
     <Fact>
     Public Sub QuotesToOrder_RefusesConvertedOrClosed()
         Dim db = NewDb()
         Put(db, "TBA001WHM", "A01=W1", "C280=A", "C282=2026/12/10")
         Quote(db, "Q1", "C45=1")
         Quote(db, "Q2", "C46=210")
+        Quote(db, "Q3", "C46=2000")
         ForeignQuote(db, "F1", "C45=1")
         ForeignQuote(db, "F2", "C46=20")
         Dim biz As New Business, no = "", err = ""
@@ -179,6 +180,8 @@ Public Class SalesTests
         Assert.Equal("報價單不是有效單據。", err)
         Assert.False(biz.fun_AP_QuotesToOrded(db, "Q2", "A", "2026/12/10", no, "0", "", "u1", err))
         Assert.Contains("關帳日:2026/12/10", err)
+        Assert.False(biz.fun_AP_QuotesToOrded(db, "Q3", "A", "2026/12/11", no, "0", "", "u1", err))
+        Assert.Equal("錯誤!!訂金不得超過總額。", err)
         Assert.False(biz.fun_AP_QuotesToOrdedForeign(db, "F1", "A", "2026/12/11", no, "0", "", "u1", False, err))
         Assert.Equal("報價單已轉訂單.", err)
         Assert.False(biz.fun_AP_QuotesToOrdedForeign(db, "F2", "A", "2026/12/10", no, "0", "", "u1", False, err))
@@ -225,7 +228,8 @@ Public Class SalesTests
     End Sub
 
     ' J7: a transfer document (TBB107/TBB108) from an order, a sale, a sales return and a goods receipt;
-    ' its stock moved between the warehouses and the source marked.
+    ' its stock moved between the warehouses and the source marked. The sale's item P3 is short in W2 but
+    ' may go negative (TBA011.C17).
     <Fact>
     Public Sub ToAllocation_FromEachSource()
         Dim db = NewDb()
@@ -234,7 +238,8 @@ Public Class SalesTests
         Order(db, "O1", "W1", "2026/12/01", "", "0", "P1", 3)
         Put(db, "TBB011L", "A01=O1", "A02=A", "A03=2", "C01=P2", "C02=2")
         Put(db, "TBB009", "A01=S1", "A02=A", "C01=2026/12/12", "C43=W1")
-        Put(db, "TBB011", "A01=S1", "A02=A", "A03=1", "C01=P1", "C02=1")
+        Put(db, "TBB011", "A01=S1", "A02=A", "A03=1", "C01=P3", "C02=1")
+        Put(db, "TBA011", "A01=P3", "C17=Y")
         Put(db, "TBB009R", "A01=R1", "A02=A", "C01=2026/12/13", "C43=W1")
         Put(db, "TBB011R", "A01=R1", "A02=A", "A03=1", "C01=P2", "C02=1")
         Put(db, "TBB014", "A01=I1", "A02=A", "C01=2026/12/14", "C06=W1", "C18=W2")
@@ -255,8 +260,8 @@ Public Class SalesTests
         Assert.Equal(n & "0001," & n & "0002," & n & "0003," & n & "0004", String.Join(",", id))
         Assert.Equal("2026/12/11,W2,W1,O1,B;2026/12/12,W2,W1,S1,C;2026/12/13,W1,W2,R1,D;2026/12/14,W2,W1,I1,E",
                      Lines(db, "select C01,C02,C03,C06,C07 from TBB107 where C08<>'' order by A01"))
-        Assert.Equal("P1,3;P2,2;P1,1;P2,1;P1,4", Lines(db, "select C01,C02 from TBB108 order by A01,C01"))
-        Assert.Equal("P1,W1,8;P1,W2,2;P2,W1,1;P2,W2,4", Lines(db, "select A01,A03,C01 from TBB005 order by A01,A03"))
+        Assert.Equal("P1,3;P2,2;P3,1;P2,1;P1,4", Lines(db, "select C01,C02 from TBB108 order by A01,C01"))
+        Assert.Equal("P1,W1,7;P1,W2,3;P2,W1,1;P2,W2,4;P3,W1,1;P3,W2,-1", Lines(db, "select A01,A03,C01 from TBB005 order by A01,A03"))
         Assert.Equal("P1,W1,B9,4;P1,W2,B9,-4", Lines(db, "select A01,A03,A04,C01 from TBB005GS order by A03"))
         Assert.Equal(String.Join(",", id.Skip(1)), Q(db, "select C50 from TBB009") & "," & Q(db, "select C50 from TBB009R") & "," & Q(db, "select C07 from TBB014"))
     End Sub
