@@ -29,8 +29,8 @@ DO $$ BEGIN
   CREATE OPERATOR = (LEFTARG = varchar, RIGHTARG = varchar, FUNCTION = ci_eq, COMMUTATOR = =, NEGATOR = <>);
   CREATE OPERATOR <> (LEFTARG = varchar, RIGHTARG = varchar, FUNCTION = ci_ne, COMMUTATOR = <>, NEGATOR = =);
 EXCEPTION WHEN duplicate_function THEN NULL; END $$;
--- < > <= >= on text the same way, so that text against an untyped literal (a.C01<='2026/12/15',
--- between on dates) stays a text comparison rather than taking the text/number operators below.
+-- < > <= >= on text (also between) as that collation orders: case and trailing spaces do not count. Without them a
+-- quoted literal next to a text column would be taken for a number by the text/number operators below.
 DO $$ DECLARE o text; n text; BEGIN
   FOREACH o IN ARRAY ARRAY['<', '>', '<=', '>='] LOOP
     n := CASE o WHEN '<' THEN 'lt' WHEN '>' THEN 'gt' WHEN '<=' THEN 'le' ELSE 'ge' END;
