@@ -29,6 +29,17 @@ DO $$ BEGIN
   CREATE OPERATOR = (LEFTARG = varchar, RIGHTARG = varchar, FUNCTION = ci_eq, COMMUTATOR = =, NEGATOR = <>);
   CREATE OPERATOR <> (LEFTARG = varchar, RIGHTARG = varchar, FUNCTION = ci_ne, COMMUTATOR = <>, NEGATOR = =);
 EXCEPTION WHEN duplicate_function THEN NULL; END $$;
+-- <, >, <= and >= on text likewise, so that a text column against a quoted literal (dates 'yyyy/MM/dd', BETWEEN)
+-- compares as text rather than by the number rule below.
+DO $$ DECLARE o text; n text; BEGIN
+  FOREACH o IN ARRAY ARRAY['<', '>', '<=', '>='] LOOP
+    n := CASE o WHEN '<' THEN 'lt' WHEN '>' THEN 'gt' WHEN '<=' THEN 'le' ELSE 'ge' END;
+    EXECUTE format('CREATE OR REPLACE FUNCTION ci_%s(varchar, varchar) RETURNS bool LANGUAGE sql IMMUTABLE AS ''SELECT lower(rtrim($1)) %s lower(rtrim($2))''', n, o);
+    BEGIN
+      EXECUTE format('CREATE OPERATOR %s (LEFTARG = varchar, RIGHTARG = varchar, FUNCTION = ci_%s)', o, n);
+    EXCEPTION WHEN duplicate_function THEN NULL; END;
+  END LOOP;
+END $$;
 -- Text compared with a number: the text is converted to the number, as SQL Server does.
 DO $$ DECLARE o text; n text; BEGIN
   FOREACH o IN ARRAY ARRAY['=', '<>', '<', '>', '<=', '>='] LOOP
