@@ -19,9 +19,14 @@ CREATE OR REPLACE FUNCTION str(float8, int DEFAULT 10, int DEFAULT 0) RETURNS te
 CREATE OR REPLACE FUNCTION datalength(bytea) RETURNS int LANGUAGE sql IMMUTABLE AS 'SELECT octet_length($1)';
 CREATE OR REPLACE FUNCTION datalength(text) RETURNS int LANGUAGE sql IMMUTABLE AS 'SELECT octet_length($1)';
 CREATE OR REPLACE FUNCTION round(float8, int) RETURNS float8 LANGUAGE sql IMMUTABLE AS 'SELECT round($1::numeric, $2)::float8';
--- + joins strings.
+-- + joins strings; varchar joined to varchar (or a literal) stays varchar, as on SQL Server, so the result still
+-- compares by the = and <> below (a code padded with spaces matches the code).
+CREATE OR REPLACE FUNCTION vc_cat(varchar, varchar) RETURNS varchar LANGUAGE sql IMMUTABLE AS 'SELECT ($1::text || $2::text)::varchar';
 DO $$ BEGIN
   CREATE OPERATOR + (LEFTARG = text, RIGHTARG = text, FUNCTION = textcat);
+EXCEPTION WHEN duplicate_function THEN NULL; END $$;
+DO $$ BEGIN
+  CREATE OPERATOR + (LEFTARG = varchar, RIGHTARG = varchar, FUNCTION = vc_cat);
 EXCEPTION WHEN duplicate_function THEN NULL; END $$;
 -- = and <> on text as SQL Server's usual collation compares: case and trailing spaces do not count.
 CREATE OR REPLACE FUNCTION ci_eq(varchar, varchar) RETURNS bool LANGUAGE sql IMMUTABLE AS 'SELECT lower(rtrim($1)) = lower(rtrim($2))';
