@@ -184,7 +184,7 @@ Partial Public Class Bislogic
                 If Trim(strItemCode) <> "" Then
                     strSQL = strSQL + " and b.C01 = '" + strItemCode.Replace("'", "''") + "'"
                 End If
-                strSQL = strSQL + " AND b.C02>=0"
+                strSQL = strSQL + " AND b.C07>=0"
                 sbSql.AppendLine(strSQL)
 
                 '採購入庫--負數
@@ -201,7 +201,7 @@ Partial Public Class Bislogic
                 If Trim(strItemCode) <> "" Then
                     strSQL = strSQL + " and b.C01 = '" + strItemCode.Replace("'", "''") + "'"
                 End If
-                strSQL = strSQL + " AND b.C02<0"
+                strSQL = strSQL + " AND b.C07<0"
                 sbSql.AppendLine(strSQL)
 
                 '採購入庫 - 正負數
