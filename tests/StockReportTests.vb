@@ -67,7 +67,7 @@ Public Class StockReportTests
     Public Sub ReorderPoint_FromSalesOfTheLastPeriods()
         Dim db = NewDb()
         ' Monthly, 3 periods, the largest month, factors 1, no add-ons.
-        Row(db, "TBA110", "C01,C02,C03,C04,C05,C06,C07,C08,C09,C10,C11,C12,C13", "B", "3", "A", "1", "0", "0", "0", "", "0", "1", "0", "", "")
+        Row(db, "TBA110", "C01,C02,C03,C04,C05,C06,C07,C08,C09,C10,C11,C12,C13", "B", "3", "A", "1", "0", "0", "0", "", 0, "1", "0", "", "")
         For Each i In {({"X1", "Y"}), ({"X2", "Y"}), ({"X3", "D"})}
             Row(db, "TBA011", "A01,C01,C04,C07,C17,C27,C38,C48,C51,C56", i(0), i(0), "K1", "U1", "", "N", "", i(1), "N", "N")
         Next
@@ -77,7 +77,7 @@ Public Class StockReportTests
         For Each s In {({"S1", "2026/11/05", "X1", 6}), ({"S2", "2026/10/05", "X1", 3}), ({"S3", "2026/09/05", "X1", 9}),
                        ({"S4", "2026/08/05", "X1", 50}), ({"S5", "2026/11/20", "X2", 3})}
             Row(db, "TBB009", "A01,A02,C01,C43", s(0), "A", s(1), "W1")
-            Row(db, "TBB011", "A01,A02,A03,C01,C02,C10", s(0), "A", "1", s(2), s(3), "")
+            Row(db, "TBB011", "A01,A02,A03,C01,C02,C10", s(0), "A", 1, s(2), s(3), "")
         Next
         Dim bl As New Bislogic, msg = "", c08 = "", c09 = ""
         Assert.True(bl.pub_Up_Pr_ITEMC36C37(db, False, "", "2026/12/15", "", "", "", "", True, True, "", "", msg, c08, c09), msg)

@@ -20,8 +20,8 @@ Public Class StockTests
         Dim db = NewDb()
         Row(db, "TBB005", "A01,A02,A03,C01,C02,C03,C04,C05", "X1", "A", "W1", 10, "", 10, 10, 10)
         Row(db, head, "A01,A02," & whCol, "D1", "A", "W1")
-        For Each l In {({"1", "X1", 2}), ({"2", "X1", 3}), ({"3", "X2", 4})}
-            Row(db, lines, "A01,A02,A03," & itemCol & "," & qtyCol, "D1", "A", l(0), l(1), l(2))
+        For Each l In {({1, "X1", 2}), ({2, "X1", 3}), ({3, "X2", 4})}
+            Row(db, lines, "A01,A02," & itemCol & "," & qtyCol, "D1", "A", l(1), l(2))
         Next
         Dim msg = ""
         Dim ok = New Bislogic().fun_stockEdit(db, kind, lines, True, -1, "D1", "", "U1", msg)
@@ -47,11 +47,11 @@ Public Class StockTests
         Dim db = NewDb()
         Row(db, "TBB005", "A01,A02,A03,C01,C02,C03,C04,C05", "X1", "A", "W1", 10, "", 0, 10, 0)
         Row(db, "TBB107", "A01,C02,C03", "T1", "W1", "W2")
-        Row(db, "TBB108", "A01,A02,C01,C02", "T1", "A", "X1", 3)
+        Row(db, "TBB108", "A01,A02,C01,C02", "T1", "1", "X1", 3)
         Row(db, "TBB022", "A01,A02,C06,C09", "S1", "A", "N", "W1")
         Row(db, "TBB022", "A01,A02,C06,C09", "S2", "A", "N", "W1")
-        Row(db, "TBB023", "A01,A02,A03,C01,C03,C06", "S1", "A", "1", "X1", 10, 6)
-        Row(db, "TBB023", "A01,A02,A03,C01,C03,C06", "S2", "A", "1", "X2", 2, 0)
+        Row(db, "TBB023", "A01,A02,A03,C01,C03,C06", "S1", "A", 1, "X1", 10, 6)
+        Row(db, "TBB023", "A01,A02,A03,C01,C03,C06", "S2", "A", 1, "X2", 2, 0)
         Row(db, "TBB014", "A01,A02,C18", "R1", "A", "W1")
         Dim post = Function(kind As String, table As String, pn As Integer, no As String) As Boolean
                        Dim msg = ""
@@ -71,7 +71,7 @@ Public Class StockTests
         Assert.Equal(20.0, Qty(db, "X1", "W1", "C04"))
         ' A return of 4 drawn from scrap line S1 (10 scrapped, 6 used): staged, confirmed, then reversed.
         Exec(db, "select * into #TBB015Temp from TBB015 where 1=0")
-        Row(db, "#TBB015Temp", "A01,A02,A03,C01,C04,C08,C09,C10", "R1", "A", "1", "X1", 4, "S1", "A", "1")
+        Row(db, "#TBB015Temp", "A01,A02,A03,C01,C04,C08,C09,C10", "R1", "A", 1, "X1", 4, "S1", "A", "1")
         post("TBB015U", "", 1, "R1")
         Assert.Equal("1", Cell(db, "select count(*) from TBB015"))
         Assert.Equal(11.0, Qty(db, "X1", "W1"))
@@ -88,7 +88,7 @@ Public Class StockTests
         Dim db = NewDb()
         Row(db, "TBA001WH", "A01,C28", "W1", "")
         Row(db, "TBB009", "A01,A02,C43", "D1", "A", "W1")
-        Row(db, "TBB011", "A01,A02,A03,C01,C02", "D1", "A", "1", "X1", 2)
+        Row(db, "TBB011", "A01,A02,A03,C01,C02", "D1", "A", 1, "X1", 2)
         Row(db, "TBB014", "A01,A02,C18", "R1", "A", "")
         Dim bl As New Bislogic, m1 = "", m2 = "", m3 = "", m4 = ""
         Dim ok1 = bl.fun_stockEdit(db, "TBB011", "TBB011", True, 1, "D1", "", "U1", m1)
@@ -138,7 +138,7 @@ Public Class StockTests
         Dim db = NewDb()
         Row(db, "TBB005GS", "A01,A02,A03,A04,A05,A06,A07,C01,C02,C03,C04,C05,C06,C07,C08",
             "X1", "A", "W1", "L1", "2027/01/01", "", "", 10, "", 10, 10, 10, "", "2026/01/01", "")
-        For Each l In {({"1", "L1", 2}), ({"2", "L1", 3}), ({"3", "L2", 4})}
+        For Each l In {({1, "L1", 2}), ({2, "L1", 3}), ({3, "L2", 4})}
             Row(db, kind, "A01,A02,A03,C01,C02,C03,C04,C05,C06,C07", "D1", "A", l(0), "X1", "W1", l(1), "2027/01/01", "", "", l(2))
         Next
         Dim msg = ""
@@ -154,7 +154,7 @@ Public Class StockTests
     <Fact>
     Public Sub StockEditGS_TransferAndRefusals()
         Dim db = NewDb()
-        Row(db, "TBB108GS", "A01,A02,A03,C01,C02,C03,C04,C05,C06,C07,C09", "T1", "B", "1", "X1", "W1", "L1", "2027/01/01", "", "", 3, "W2")
+        Row(db, "TBB108GS", "A01,A02,C01,C02,C03,C04,C05,C06,C07,C09", "T1", 2, "X1", "W1", "L1", "2027/01/01", "", "", 3, "W2")
         Dim bl As New Bislogic, msg = ""
         Assert.True(bl.fun_stockEdit_GS(db, "TBB108GS", "", "2026/12/01", -1, "T1", "U1", msg), msg)
         Assert.Equal(-3.0, Lot(db, "W1", "L1"))
@@ -287,28 +287,28 @@ Friend Module StockDb
     ' (X1, lots L1 and L2) on the same headers. Item X1 nets 15 in W1 and 2 in W2, X2 5 in W1.
     Sub Docs(db As ClassDB)
         Row(db, "TBB014", "A01,A02,C01,C18,C11,C31,C26", "R1", "A", "2026/01/05", "W1", "E1", "", "")
-        Row(db, "TBB015", "A01,A02,A03,C01,C04", "R1", "A", "1", "X1", 10)
-        Row(db, "TBB015", "A01,A02,A03,C01,C04", "R1", "A", "2", "X2", 5)
+        Row(db, "TBB015", "A01,A02,A03,C01,C04", "R1", "A", 1, "X1", 10)
+        Row(db, "TBB015", "A01,A02,A03,C01,C04", "R1", "A", 2, "X2", 5)
         Row(db, "TBB016", "A01,A02,C01,C13,C10", "K1", "A", "2026/01/06", "W1", "E1")
-        Row(db, "TBB017", "A01,A02,A03,C01,C03", "K1", "A", "1", "X1", 2)
+        Row(db, "TBB017", "A01,A02,A03,C01,C03", "K1", "A", 1, "X1", 2)
         Row(db, "TBB018", "A01,A02,C01,C11,C08", "M1", "A", "2026/01/07", "W1", "1")
-        Row(db, "TBB019", "A01,A02,A03,C02,C04,C08", "M1", "A", "1", "X1", 1, "")
+        Row(db, "TBB019", "A01,A02,A03,C02,C04,C08", "M1", "A", 1, "X1", 1, "")
         Row(db, "TBB020", "A01,A02,C01,C10,C08", "N1", "A", "2026/01/08", "W1", "1")
-        Row(db, "TBB021", "A01,A02,A03,C02,C04,C08", "N1", "A", "1", "X1", 3, "")
+        Row(db, "TBB021", "A01,A02,A03,C02,C04,C08", "N1", "A", 1, "X1", 3, "")
         Row(db, "TBB009", "A01,A02,C01,C43,C56", "P1", "A", "2026/01/10", "W1", "")
-        Row(db, "TBB011", "A01,A02,A03,C01,C02,C05,C10", "P1", "A", "1", "X1", 4, "E1", "")
+        Row(db, "TBB011", "A01,A02,A03,C01,C02,C05,C10", "P1", "A", 1, "X1", 4, "E1", "")
         Row(db, "TBB009R", "A01,A02,C01,C43", "Q1", "A", "2026/01/11", "W1")
-        Row(db, "TBB011R", "A01,A02,A03,C01,C02", "Q1", "A", "1", "X1", 1)
+        Row(db, "TBB011R", "A01,A02,A03,C01,C02", "Q1", "A", 1, "X1", 1)
         Row(db, "TBB006", "A01,A02,C01,C13,C03,C09", "G1", "A", "2026/01/12", "W1", "001", "E1")
-        Row(db, "TBB007", "A01,A02,A03,C01,C02", "G1", "A", "1", "X1", 6)
+        Row(db, "TBB007", "A01,A02,A03,C01,C02", "G1", "A", 1, "X1", 6)
         Row(db, "TBB107", "A01,C01,C02,C03,C07", "T1", "2026/01/15", "W1", "W2", "A")
-        Row(db, "TBB108", "A01,A02,C01,C02", "T1", "A", "X1", 2)
+        Row(db, "TBB108", "A01,A02,C01,C02", "T1", "1", "X1", 2)
         Row(db, "TBB014", "A01,A02,C01,C18,C11,C31,C26", "R2", "A", "2026/01/20", "W1", "E1", "", "")
-        Row(db, "TBB015", "A01,A02,A03,C01,C04", "R2", "A", "1", "X1", 4)
+        Row(db, "TBB015", "A01,A02,A03,C01,C04", "R2", "A", 1, "X1", 4)
         For Each l In {({"TBB015GS", "R1", "L1", 10}), ({"TBB015GS", "R1", "L2", 3}), ({"TBB017GS", "K1", "L1", 2}),
                        ({"TBB011GS", "P1", "L1", 4}), ({"TBB007GS", "G1", "L1", 6})}
-            Row(db, l(0), "A01,A02,A03,C01,C02,C03,C04,C05,C06,C07", l(1), "A", "1", "X1", "W1", l(2), "2027/01/01", "", "", l(3))
+            Row(db, l(0), "A01,A02,A03,C01,C02,C03,C04,C05,C06,C07", l(1), "A", 1, "X1", "W1", l(2), "2027/01/01", "", "", l(3))
         Next
-        Row(db, "TBB108GS", "A01,A02,A03,C01,C02,C03,C04,C05,C06,C07,C09", "T1", "A", "1", "X1", "W1", "L1", "2027/01/01", "", "", 2, "W2")
+        Row(db, "TBB108GS", "A01,A02,C01,C02,C03,C04,C05,C06,C07,C09", "T1", 1, "X1", "W1", "L1", "2027/01/01", "", "", 2, "W2")
     End Sub
 End Module
