@@ -599,7 +599,7 @@ Partial Public Class Bislogic
                     DB.objCmd.ExecuteNonQuery()
                     ' Any source key with no matching TBB023 line stops the call before the batch
                     ' runs.
-                    strSQL = " select b.C01 from " & Ft_Tb(DB.PubDBType, "TBB023Temp") & " a "
+                    strSQL = " select a.A01 from " & Ft_Tb(DB.PubDBType, "TBB023Temp") & " a "
                     strSQL &= " left join TBB023 b on a.A01=b.A01 and a.A02=b.A02 and a.A03=b.A03 and a.C01=b.C01"
                     strSQL &= " where b.A01 is null"
                     If DB.GetData(DB, strSQL, False).Trim <> "" Then

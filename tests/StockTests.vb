@@ -90,14 +90,18 @@ Public Class StockTests
         Row(db, "TBB009", "A01,A02,C43", "D1", "A", "W1")
         Row(db, "TBB011", "A01,A02,A03,C01,C02", "D1", "A", 1, "X1", 2)
         Row(db, "TBB014", "A01,A02,C18", "R1", "A", "")
-        Dim bl As New Bislogic, m1 = "", m2 = "", m3 = "", m4 = ""
+        Row(db, "TBB014", "A01,A02,C18", "R2", "A", "W1")
+        Exec(db, "select * into #TBB015Temp from TBB015 where 1=0")
+        Row(db, "#TBB015Temp", "A01,A02,A03,C01,C04,C08,C09,C10", "R2", "A", 1, "X1", 4, "S9", "A", "1")
+        Dim bl As New Bislogic, m1 = "", m2 = "", m3 = "", m4 = "", m5 = ""
         Dim ok1 = bl.fun_stockEdit(db, "TBB011", "TBB011", True, 1, "D1", "", "U1", m1)
         Dim first = Cell(db, "select C56 from TBB009")
         Dim ok2 = bl.fun_stockEdit(db, "TBB011", "TBB011", True, 1, "D1", "", "U2", m2)
         Dim ok3 = bl.fun_stockEdit(db, "TBB099", "TBB011", True, 1, "D1", "", "U3", m3)
         Dim ok4 = bl.fun_stockEdit(db, "TBB015U", "", True, 1, "R1", "", "U4", m4)
+        Dim ok5 = bl.fun_stockEdit(db, "TBB015U", "", True, 1, "R2", "", "U5", m5)
         If Not Licensed Then
-            Assert.False(ok1 Or ok2 Or ok3 Or ok4) : Assert.Equal(m1, m3) : Assert.Equal("", Cell(db, "select C56 from TBB009"))
+            Assert.False(ok1 Or ok2 Or ok3 Or ok4 Or ok5) : Assert.Equal(m1, m3) : Assert.Equal("", Cell(db, "select C56 from TBB009"))
             Return
         End If
         Assert.True(ok1 And ok2, m1 & m2)
@@ -109,6 +113,9 @@ Public Class StockTests
         Assert.False(ok3) : Assert.Equal("參數送入異常!!", m3)
         ' A return whose header names no warehouse is stopped.
         Assert.False(ok4) : Assert.Equal("進貨單發生異常,請重新查詢.", m4)
+        ' A staged line drawn from a scrap line that does not exist is stopped before anything is posted.
+        Assert.False(ok5) : Assert.Equal("採購單發生異常,請取消在編輯.", m5)
+        Assert.Equal("0", Cell(db, "select count(*) from TBB015"))
     End Sub
 
     <Fact>
