@@ -47,7 +47,7 @@ Public Class StockTests
         Dim db = NewDb()
         Row(db, "TBB005", "A01,A02,A03,C01,C02,C03,C04,C05", "X1", "A", "W1", 10, "", 0, 10, 0)
         Row(db, "TBB107", "A01,C02,C03", "T1", "W1", "W2")
-        Row(db, "TBB108", "A01,A02,C01,C02", "T1", "1", "X1", 3)
+        Row(db, "TBB108", "A01,A02,C01,C02", "T1", 1, "X1", 3)
         Row(db, "TBB022", "A01,A02,C06,C09", "S1", "A", "N", "W1")
         Row(db, "TBB022", "A01,A02,C06,C09", "S2", "A", "N", "W1")
         Row(db, "TBB023", "A01,A02,A03,C01,C03,C06", "S1", "A", 1, "X1", 10, 6)
@@ -309,7 +309,7 @@ Friend Module StockDb
         Row(db, "TBB006", "A01,A02,C01,C13,C03,C09", "G1", "A", "2026/01/12", "W1", "001", "E1")
         Row(db, "TBB007", "A01,A02,A03,C01,C02", "G1", "A", 1, "X1", 6)
         Row(db, "TBB107", "A01,C01,C02,C03,C07", "T1", "2026/01/15", "W1", "W2", "A")
-        Row(db, "TBB108", "A01,A02,C01,C02", "T1", "1", "X1", 2)
+        Row(db, "TBB108", "A01,A02,C01,C02", "T1", 1, "X1", 2)
         Row(db, "TBB014", "A01,A02,C01,C18,C11,C31,C26", "R2", "A", "2026/01/20", "W1", "E1", "", "")
         Row(db, "TBB015", "A01,A02,A03,C01,C04", "R2", "A", 1, "X1", 4)
         For Each l In {({"TBB015GS", "R1", "L1", 10}), ({"TBB015GS", "R1", "L2", 3}), ({"TBB017GS", "K1", "L1", 2}),
