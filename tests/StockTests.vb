@@ -181,6 +181,8 @@ Public Class StockTests
         Row(db, "TBB005", "A01,A02,A03,C01,C02,C03,C04,C05", "X3", "A", "W1", 5, "", 0, 0, 0)
         Row(db, "TBB005GS", "A01,A02,A03,A04,A05,A06,A07,C01,C02,C03,C04,C05,C06,C07,C08",
             "X1", "A", "W1", "L1", "2027/01/01", "", "", 99, "", 0, 0, 0, "", "", "")
+        ' Work tables left by an earlier failed run are dropped first.
+        Exec(db, "select 1 as x into #TBB005_20161029 select 1 as x into #TBB005GS_23919")
         Dim bl As New Bislogic, msg = ""
         Assert.True(bl.fun_stockRecount(db, msg), msg)
         Assert.Equal(15.0, Qty(db, "X1", "W1")) : Assert.Equal(7.0, Qty(db, "X1", "W1", "C03"))
