@@ -236,7 +236,7 @@ Partial Public Class Bfun
             Next
 
             If lstrRt.Trim <> "" Then
-                lstrRt = Left(lstrRt, lstrRt.Length - 1)
+                lstrRt = Left(lstrRt, lstrRt.Length - 2)
             End If
 
         Catch ex As Exception
