@@ -266,7 +266,7 @@ Partial Public Class Bfun
             refMsgid = ""
             refStatuscode = ""
 
-            strMsg = "https://smsapi.mitake.com.tw/api/mtk/SmSend"
+            strMsg = My.Settings.MitakeSmsBase & "api/mtk/SmSend"
             '用UTF8編碼
             strMsg = strMsg & "?CharsetURL=UTF8"
             '帳號

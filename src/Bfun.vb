@@ -259,7 +259,7 @@ Partial Public Class Bfun
                                                  fun_App1.EnCode(byEzUserID), fun_App1.EnCode(byOrderID))
             ' The whole target URL is escaped so its own ? and & are not read as parameters of
             ' the TinyURL call.
-            Dim tinyURL As String = "http://tinyurl.com/api-create.php?url=" & Uri.EscapeDataString(WebUrl)
+            Dim tinyURL As String = My.Settings.TinyUrlBase & "api-create.php?url=" & Uri.EscapeDataString(WebUrl)
 
             Dim request As WebRequest = WebRequest.Create(tinyURL)
             Dim response As WebResponse = request.GetResponse()
@@ -307,7 +307,7 @@ Partial Public Class Bfun
             End If
             Dim strDate As String
             Dim WebUrl As String = byUrl
-            Dim tinyURL As String = "http://tinyurl.com/api-create.php?url=" & Uri.EscapeDataString(WebUrl)
+            Dim tinyURL As String = My.Settings.TinyUrlBase & "api-create.php?url=" & Uri.EscapeDataString(WebUrl)
 
             Dim request As WebRequest = WebRequest.Create(tinyURL)
             Dim response As WebResponse = request.GetResponse()

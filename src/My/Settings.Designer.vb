@@ -42,6 +42,24 @@ Namespace My
                 Return defaultInstance
             End Get
         End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(), _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(), _
+         Global.System.Configuration.DefaultSettingValueAttribute("http://tinyurl.com/")> _
+        Public ReadOnly Property TinyUrlBase() As String
+            Get
+                Return CType(Me("TinyUrlBase"), String)
+            End Get
+        End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(), _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(), _
+         Global.System.Configuration.DefaultSettingValueAttribute("https://smsapi.mitake.com.tw/")> _
+        Public ReadOnly Property MitakeSmsBase() As String
+            Get
+                Return CType(Me("MitakeSmsBase"), String)
+            End Get
+        End Property
     End Class
 End Namespace
 
