@@ -126,7 +126,7 @@ Module fun_App7
             ' from an earlier run.
             SQL = " drop table " & Ft_Tb(DB.PubDBType, "TBB005Up_20180702")
             sbSql.AppendLine(SQL)
-            fun_TQL.Exec_Sql(DB, sbSql)
+            fun_TQL.Exec_Sql(DB, sbSql, 0, False, "")
             '**************************
             sbSql.Clear()
             ' Open sales-order quantity per item and warehouse (b.C63), taken only from lines
@@ -178,7 +178,7 @@ Module fun_App7
             sbSql.Clear()
             SQL = " drop table " & Ft_Tb(DB.PubDBType, "TBB005Up_20191211")
             sbSql.AppendLine(SQL)
-            fun_TQL.Exec_Sql(DB, sbSql)
+            fun_TQL.Exec_Sql(DB, sbSql, 0, False, "")
             '**************************
             sbSql.Clear()
             ' Outstanding purchase quantity is C03 minus C06; for example, 10 ordered and 4
@@ -230,7 +230,7 @@ Module fun_App7
             sbSql.AppendLine(SQL)
             SQL = " drop table " & Ft_Tb(DB.PubDBType, DataTbName2)
             sbSql.AppendLine(SQL)
-            fun_TQL.Exec_Sql(DB, sbSql)
+            fun_TQL.Exec_Sql(DB, sbSql, 0, False, "")
             '**************************
             sbSql.Clear()
             ' Every stored-value card movement is gathered here, keyed by card (C24) and carrying
@@ -336,7 +336,7 @@ Module fun_App7
             sbSql.AppendLine(SQL)
             SQL = " drop table " & Ft_Tb(DB.PubDBType, DataTbName2)
             sbSql.AppendLine(SQL)
-            fun_TQL.Exec_Sql(DB, sbSql)
+            fun_TQL.Exec_Sql(DB, sbSql, 0, False, "")
 
             '****************調撥入
             sbSql.Clear()

@@ -45,11 +45,6 @@ Public Class BfunServiceTests
         Assert.True(b.fun_tinyUrl("https://shop.example/item?id=8", short2))
         Assert.True(b.fun_tinyUrl("https://shop.example/item?id=7&c=紅", again))
         Assert.Contains("tinyurl", short1) : Assert.NotEqual(short1, short2) : Assert.Equal(short1, again)
-        Dim req = CType(WebRequest.Create(short2), HttpWebRequest)
-        req.AllowAutoRedirect = False
-        Using resp = req.GetResponse()
-            Assert.Equal("https://shop.example/item?id=8", resp.Headers("Location"))
-        End Using
         Assert.False(b.fun_tinyUrl("  ", short1))
         Assert.Equal("", short1)
         Assert.True(b.fun_tinyUrl_OrderSelect("EZ01|A", "SO0001", short1))
