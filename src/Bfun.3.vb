@@ -106,6 +106,15 @@ Partial Public Class Bfun
             fun_TQL.Exec_Sql(DB, sbSql, 0, False, "")
 
 
+            If by顧客代號.Trim <> "" Then
+                strSQL = " select C42 from TBA037 "
+                strSQL &= String.Format(" where A01={0}", DB.sqlstr(by顧客代號, False))
+                by顧客 = Trim(DB.GetData(DB, strSQL, False))
+                If errMessage.Trim <> "" Then
+                    Err.Description = errMessage
+                    Err.Raise(1)
+                End If
+            End If
             If by_int_first = 0 Then
                 ' Weekday counts from Sunday, so 1 is Sunday and 7 is Saturday. For example, a
                 ' Wednesday gives "4", and only campaigns with C06 filled in pass the weekday
@@ -128,15 +137,6 @@ Partial Public Class Bfun
                         strWeek = "a.C09<>''"
                 End Select
 
-                If by顧客代號.Trim <> "" Then
-                    strSQL = " select C42 from TBA037 "
-                    strSQL &= String.Format(" where A01={0}", DB.sqlstr(by顧客代號, False))
-                    by顧客 = Trim(DB.GetData(DB, strSQL, False))
-                    If errMessage.Trim <> "" Then
-                        Err.Description = errMessage
-                        Err.Raise(1)
-                    End If
-                End If
 
                 sbSql.Clear()
 
