@@ -183,12 +183,14 @@ Public Class PromotionTests
         Dim DB = NewDb("C", "B", "", "P1", "P2")
         Line(DB, "P1", "A", "X1") : Tier(DB, "P1", 2, "A", "A", 80)
         Line(DB, "P2", "A", "Y1") : Tier(DB, "P2", 2, "B", "A", 5)
+        ' P2 only for customers of category VIP
+        Ins(DB, "TBA163", "A01,C01", "P2", "VIP") : Ins(DB, "TBA037", "A01,C42", "C1", "VIP")
         Dim t = Sale("X1 K1 2 100"), e As String = "", ok As Boolean, cost As New DataTable, grp As New DataTable
-        Assert.True(New Bfun().fun_CostDownActivity_All(DB, t, Gifts(), "2026/12/15", "S1", "", False, cost, grp, "B", "B", 0, ok, e), e)
+        Assert.True(New Bfun().fun_CostDownActivity_All(DB, t, Gifts(), "2026/12/15", "S1", "C1", False, cost, grp, "B", "B", 0, ok, e), e)
         Assert.True(ok)
         Priced(t, "X1", 80, 160, "E")
         t.Rows.Add("Y1", "Y1", "K1", 2, 50, 50, 100, 100, "", "", "", "", "", "")
-        Assert.True(New Bfun().fun_CostDownActivity_All(DB, t, Gifts(), "2026/12/15", "S1", "", False, cost, grp, "B", "B", 1, ok, e), e)
+        Assert.True(New Bfun().fun_CostDownActivity_All(DB, t, Gifts(), "2026/12/15", "S1", "C1", False, cost, grp, "B", "B", 1, ok, e), e)
         Priced(t, "X1", 80, 160, "E")
         Priced(t, "Y1", 45, 90, "E")
     End Sub
