@@ -260,9 +260,12 @@ Step_跳品項:
 
             ' The add-on and both gifts share one description. Each call reports through
             ' errMessasge, which is checked only after all three.
-            pri_InsertAt_dt_贈品(refdt贈品, tmp加購品, tmp加購品數量, tmp說明_贈品說明說明, errMessasge)
-            pri_InsertAt_dt_贈品(refdt贈品, tmp贈品1, tmp贈品數量1, tmp說明_贈品說明說明, errMessasge)
-            pri_InsertAt_dt_贈品(refdt贈品, tmp贈品2, tmp贈品數量2, tmp說明_贈品說明說明, errMessasge)
+            ' Called once per line: the gifts go in with the first line only.
+            If Not refdt贈品.AsEnumerable.Any(Function(r) r.Item("C11") & "" = tmp說明_贈品說明說明) Then
+                pri_InsertAt_dt_贈品(refdt贈品, tmp加購品, tmp加購品數量, tmp說明_贈品說明說明, errMessasge)
+                pri_InsertAt_dt_贈品(refdt贈品, tmp贈品1, tmp贈品數量1, tmp說明_贈品說明說明, errMessasge)
+                pri_InsertAt_dt_贈品(refdt贈品, tmp贈品2, tmp贈品數量2, tmp說明_贈品說明說明, errMessasge)
+            End If
 
             '最後檢察是否有產生錯誤
             If errMessasge.Trim <> "" Then
