@@ -115,16 +115,18 @@ Public Class PromotionTests
     <Fact>
     Public Sub TypeA_AmountThreshold_WholeSale_BelowItLeftAsItWas()
         Dim DB = NewDb("A", "A", "F", "P1")
-        Tier(DB, "P1", 300, "C", "A", 90)
+        Tier(DB, "P1", 300, "C", "A", 90, "GIFT1", 1)
         Dim t = Sale("X1 K1 2 100", "Y1 K2 1 60"), g = Gifts()
         Run(DB, t, g)
         Priced(t, "X1", 100, 200, "")
         Priced(t, "Y1", 60, 60, "")
         Assert.Equal(0, g.Rows.Count)
         t = Sale("X1 K1 2 100", "Y1 K2 2 60")
-        Run(DB, t)
+        Run(DB, t, g)
         Priced(t, "X1", 90, 180, "E")
         Priced(t, "Y1", 54, 108, "E")
+        ' one gift for the sale, not one per line
+        Assert.Equal(1, g.Rows.Count)
     End Sub
 
     <Fact>
