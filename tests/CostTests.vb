@@ -31,7 +31,7 @@ Public Class CostTests
     Public Sub Reset_CostsFromPurchasesInWindow_HoldsOnBothSidesOfExpiry()
         Dim DB = NewDb("2026/12/05")
         Receipt(DB, "R2", "2026/12/06", "X1", 10, 120, 20)
-        Receipt(DB, "R3", "2026/11/01", "X1", 10, 500, 0)
+        Receipt(DB, "R3", "2026/11/20", "X1", 10, 500, 0)
         Ins(DB, "TBA001", "C116,C745", "C", "0")
         Dim e As String = ""
         Dim ok = New BCostlogic().fun_Cost_Reset(DB, False, "2026/12/01", "2026/12/31", e, "B")
@@ -43,6 +43,10 @@ Public Class CostTests
             Assert.Equal(50.0, Val(DB, "select C34 from TBA011 where A01='Y1'"))
             Assert.Equal(111.0, Val(DB, "select C08 from TBBCostAvg where C02='X1' and C03='9'"))
             Assert.Equal(80.0, Val(DB, "select C07 from TBBCostAvg where C02='X1' and C03='9'"))
+            ' the window from the settings: the last twelve months, R3 included
+            DB.objCmd.CommandText = "update TBA001 set C116='', C745='12'" : DB.objCmd.ExecuteNonQuery()
+            Assert.True(New BCostlogic().fun_Cost_Reset(DB, False, "", "", e, "B"), e)
+            Assert.Equal(240.67, Math.Round(Val(DB, "select C34 from TBA011 where A01='X1'"), 2))
             ' without the settings row the run is refused
             DB.objCmd.CommandText = "delete from TBA001" : DB.objCmd.ExecuteNonQuery()
             Assert.False(New BCostlogic().fun_Cost_Reset(DB, False, "", "", e, "B"))
@@ -69,8 +73,9 @@ Public Class CostTests
         Assert.Equal(15.0, Val(DB, "select C17 from TBBCostAvg where C02='X1' and C03='1' and C04='R1'"))
         ' the receipt deleted: stock back to 5, average back to 80
         DB.objCmd.CommandText = "update TBB005 set C01=C01-10 where A01='X1'" : DB.objCmd.ExecuteNonQuery()
-        Assert.True(c.fun_Cost_MobileWeighted(DB, "R1", "D", False, "B", e), e)
+        Assert.True(c.fun_Cost_MobileWeighted(DB, "R1", "D", True, "B", e), e)
         Assert.Equal(80.0, Math.Round(Val(DB, "select C34 from TBA011 where A01='X1'"), 2))
+        Assert.Equal(4.0, Val(DB, "select count(*) from TBBCostAvg where C03='1' and C04='R1' and C13='Y'"))
         Assert.False(c.fun_Cost_MobileWeighted(DB, "R1", "X", False, "B", e))
         Assert.Equal("操作代碼!!資料異常。", e)
     End Sub
