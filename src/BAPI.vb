@@ -924,7 +924,7 @@ Public Class BAPI
 
             ' The save is refused when no detail row was staged, unless C25 or C26 is non-zero.
             If ByHaveOrderitem_youhui = False Then
-                If by_s25 = 0 And by_s26 = 0 Then
+                If fun_App1.CDBL_X(by_s25) = 0 And fun_App1.CDBL_X(by_s26) = 0 Then
                     Err.Description = "錯誤!!無任何明細資料，無法存檔!!"
                     Err.Raise(1)
                 End If
@@ -1033,6 +1033,15 @@ Public Class BAPI
 
         Catch ex As Exception
             referrmsg = Err.Description
+            ' The temporary tables go on this path too: left on the connection, they stop the next call's SELECT INTO.
+            strOrder.Clear()
+            strOrder.AppendLine(" Drop Table " + fun_TQL.Ft_Tb(DB.PubDBType, "TBB010LTemp"))
+            strOrder.AppendLine(" Drop Table " + fun_TQL.Ft_Tb(DB.PubDBType, "TBB011LTemp"))
+            strOrder.AppendLine(" Drop Table " + fun_TQL.Ft_Tb(DB.PubDBType, "TBB011LGRTemp"))
+            Try
+                fun_TQL.Exec_SqlMSAC(DB, strOrder, False, Nothing)
+            Catch
+            End Try
             Return False
         End Try
         Return True

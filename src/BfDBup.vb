@@ -125,7 +125,7 @@ Public Class BfDBup
                 strsql.AppendLine("ALTER TABLE TBB010D ALTER COLUMN C18 varchar(255) Null")
         End Select
         strSQLGG = strsql.ToString
-        sqlArray = strSQLGG.Split(vbCrLf)
+        sqlArray = strSQLGG.Split(Environment.NewLine)
 
         For N = 0 To UBound(sqlArray) - 1
             DB.objCmd.CommandText = sqlArray(N)
@@ -176,7 +176,7 @@ Public Class BfDBup
                 strsql.AppendLine("update TBA001WHM set C301='',C302='',C303='',C304='',C305='',C306='',C307='',C308='',C309='',C310=''")
         End Select
         strSQLGG = strsql.ToString
-        sqlArray = strSQLGG.Split(vbCrLf)
+        sqlArray = strSQLGG.Split(Environment.NewLine)
 
         For N = 0 To UBound(sqlArray) - 1
             DB.objCmd.CommandText = sqlArray(N)
@@ -287,7 +287,7 @@ Public Class BfDBup
                 strsql.AppendLine("update TBB011Q set C26=0,C27=0,C28=0,C29=0")
         End Select
         strSQLGG = strsql.ToString
-        sqlArray = strSQLGG.Split(vbCrLf)
+        sqlArray = strSQLGG.Split(Environment.NewLine)
 
         For N = 0 To UBound(sqlArray) - 1
             DB.objCmd.CommandText = sqlArray(N)
@@ -394,7 +394,7 @@ Public Class BfDBup
                 strsql.AppendLine("update TBB011Q set C26=0,C27=0,C28=0,C29=0")
         End Select
         strSQLGG = strsql.ToString
-        sqlArray = strSQLGG.Split(vbCrLf)
+        sqlArray = strSQLGG.Split(Environment.NewLine)
 
         For N = 0 To UBound(sqlArray) - 1
             DB.objCmd.CommandText = sqlArray(N)

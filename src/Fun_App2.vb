@@ -44,6 +44,8 @@ Module fun_App2
         Dim SQL1 As String
         Try
             SQL1 = " update TBA037 set C20 =" & DB.sqlstr(txtPS, False) & ",C40 =" & DB.sqlstr(txtPS1, False) & " Where A01=" & (DB.sqlstr(TxtC04, False))
+            DB.objCmd.CommandText = SQL1
+            DB.objCmd.ExecuteNonQuery()
 
         Catch ex As Exception
             referrmsg = Err.Description
