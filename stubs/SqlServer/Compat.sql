@@ -2,6 +2,11 @@
 -- created in each database when the stand-in opens a connection (idempotent). One definition a name.
 SELECT pg_advisory_xact_lock(20261215);
 CREATE OR REPLACE FUNCTION isnull(anycompatible, anycompatible) RETURNS anycompatible LANGUAGE sql IMMUTABLE AS 'SELECT coalesce($1, $2)';
+-- Text mixed with a number: '' counts as 0, as SQL Server converts it to int. isnull takes the first argument's type.
+CREATE OR REPLACE FUNCTION tonum(varchar) RETURNS numeric LANGUAGE sql IMMUTABLE AS $$SELECT CASE WHEN trim($1) = '' THEN 0 ELSE $1::numeric END$$;
+CREATE OR REPLACE FUNCTION isnull(varchar, varchar) RETURNS varchar LANGUAGE sql IMMUTABLE AS 'SELECT coalesce($1, $2)';
+CREATE OR REPLACE FUNCTION isnull(varchar, numeric) RETURNS varchar LANGUAGE sql IMMUTABLE AS 'SELECT coalesce($1, $2::varchar)';
+CREATE OR REPLACE FUNCTION isnull(numeric, varchar) RETURNS numeric LANGUAGE sql IMMUTABLE AS 'SELECT coalesce($1, tonum($2))';
 CREATE OR REPLACE FUNCTION len(text) RETURNS int LANGUAGE sql IMMUTABLE AS 'SELECT length(rtrim($1))';
 CREATE OR REPLACE FUNCTION charindex(text, text) RETURNS int LANGUAGE sql IMMUTABLE AS 'SELECT strpos($2, $1)';
 CREATE OR REPLACE FUNCTION isnumeric(text) RETURNS int LANGUAGE sql IMMUTABLE
@@ -18,9 +23,21 @@ CREATE OR REPLACE FUNCTION str(float8, int DEFAULT 10, int DEFAULT 0) RETURNS te
 CREATE OR REPLACE FUNCTION datalength(bytea) RETURNS int LANGUAGE sql IMMUTABLE AS 'SELECT octet_length($1)';
 CREATE OR REPLACE FUNCTION datalength(text) RETURNS int LANGUAGE sql IMMUTABLE AS 'SELECT octet_length($1)';
 CREATE OR REPLACE FUNCTION round(float8, int) RETURNS float8 LANGUAGE sql IMMUTABLE AS 'SELECT round($1::numeric, $2)::float8';
--- + joins strings.
+-- + joins strings; with a number on either side it adds, the text converted to the number.
+CREATE OR REPLACE FUNCTION vv_add(varchar, varchar) RETURNS varchar LANGUAGE sql IMMUTABLE AS 'SELECT $1::text || $2';
+CREATE OR REPLACE FUNCTION tn_add(varchar, numeric) RETURNS numeric LANGUAGE sql IMMUTABLE AS 'SELECT tonum($1) + $2';
+CREATE OR REPLACE FUNCTION nt_add(numeric, varchar) RETURNS numeric LANGUAGE sql IMMUTABLE AS 'SELECT $1 + tonum($2)';
 DO $$ BEGIN
   CREATE OPERATOR + (LEFTARG = text, RIGHTARG = text, FUNCTION = textcat);
+EXCEPTION WHEN duplicate_function THEN NULL; END $$;
+DO $$ BEGIN
+  CREATE OPERATOR + (LEFTARG = varchar, RIGHTARG = varchar, FUNCTION = vv_add);
+EXCEPTION WHEN duplicate_function THEN NULL; END $$;
+DO $$ BEGIN
+  CREATE OPERATOR + (LEFTARG = varchar, RIGHTARG = numeric, FUNCTION = tn_add);
+EXCEPTION WHEN duplicate_function THEN NULL; END $$;
+DO $$ BEGIN
+  CREATE OPERATOR + (LEFTARG = numeric, RIGHTARG = varchar, FUNCTION = nt_add);
 EXCEPTION WHEN duplicate_function THEN NULL; END $$;
 -- = and <> on text as SQL Server's usual collation compares: case and trailing spaces do not count.
 CREATE OR REPLACE FUNCTION ci_eq(varchar, varchar) RETURNS bool LANGUAGE sql IMMUTABLE AS 'SELECT lower(rtrim($1)) = lower(rtrim($2))';
@@ -33,8 +50,8 @@ EXCEPTION WHEN duplicate_function THEN NULL; END $$;
 DO $$ DECLARE o text; n text; BEGIN
   FOREACH o IN ARRAY ARRAY['=', '<>', '<', '>', '<=', '>='] LOOP
     n := CASE o WHEN '=' THEN 'eq' WHEN '<>' THEN 'ne' WHEN '<' THEN 'lt' WHEN '>' THEN 'gt' WHEN '<=' THEN 'le' ELSE 'ge' END;
-    EXECUTE format('CREATE OR REPLACE FUNCTION tn_%s(varchar, numeric) RETURNS bool LANGUAGE sql IMMUTABLE AS ''SELECT $1::numeric %s $2''', n, o);
-    EXECUTE format('CREATE OR REPLACE FUNCTION nt_%s(numeric, varchar) RETURNS bool LANGUAGE sql IMMUTABLE AS ''SELECT $1 %s $2::numeric''', n, o);
+    EXECUTE format('CREATE OR REPLACE FUNCTION tn_%s(varchar, numeric) RETURNS bool LANGUAGE sql IMMUTABLE AS ''SELECT tonum($1) %s $2''', n, o);
+    EXECUTE format('CREATE OR REPLACE FUNCTION nt_%s(numeric, varchar) RETURNS bool LANGUAGE sql IMMUTABLE AS ''SELECT $1 %s tonum($2)''', n, o);
     BEGIN
       EXECUTE format('CREATE OPERATOR %s (LEFTARG = varchar, RIGHTARG = numeric, FUNCTION = tn_%s)', o, n);
       EXECUTE format('CREATE OPERATOR %s (LEFTARG = numeric, RIGHTARG = varchar, FUNCTION = nt_%s)', o, n);
