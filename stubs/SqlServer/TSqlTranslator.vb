@@ -174,6 +174,7 @@ Namespace DrareLix
             End Sub
 
             Public Overrides Sub Visit(node As QuerySpecification)
+                NameUnnamed(node)
                 If node.TopRowFilter Is Nothing Then Return
                 Dim topTok = node.ScriptTokenStream.Skip(node.FirstTokenIndex).First(Function(t) t.TokenType = TSqlTokenType.Top)
                 Edit(topTok.Offset, EndOf(node.TopRowFilter) - topTok.Offset, "")
@@ -184,6 +185,23 @@ Namespace DrareLix
                 Else
                     Edit(EndOf(node), 0, " LIMIT " & n)
                 End If
+            End Sub
+
+            ' Result columns SQL Server leaves unnamed (not a column, no alias) get ADO.NET Fill's names Column1, Column2, ...
+            Private Sub NameUnnamed(node As QuerySpecification)
+                Dim sel = TryCast(St, SelectStatement)
+                If sel Is Nothing OrElse sel.Into IsNot Nothing Then Return
+                Dim q = sel.QueryExpression
+                While TypeOf q Is BinaryQueryExpression OrElse TypeOf q Is QueryParenthesisExpression
+                    q = If(TypeOf q Is BinaryQueryExpression, DirectCast(q, BinaryQueryExpression).FirstQueryExpression, DirectCast(q, QueryParenthesisExpression).QueryExpression)
+                End While
+                If q IsNot node Then Return
+                Dim k = 0
+                For Each e In node.SelectElements.OfType(Of SelectScalarExpression)()
+                    If e.ColumnName Is Nothing AndAlso Not TypeOf e.Expression Is ColumnReferenceExpression Then
+                        k += 1 : Edit(EndOf(e), 0, " AS ""Column" & k & """")
+                    End If
+                Next
             End Sub
 
             ' SELECT ... INTO #t and CREATE TABLE #t: session temp tables.
