@@ -245,6 +245,14 @@ Namespace DrareLix
                 End If
             End Sub
 
+            ' x = '' : the blank text goes as varchar, so that Compat.sql's operators read it as 0 when x is a number.
+            Public Overrides Sub Visit(node As BooleanComparisonExpression)
+                For Each e In {node.FirstExpression, node.SecondExpression}
+                    Dim s = TryCast(e, StringLiteral)
+                    If s IsNot Nothing AndAlso s.Value.Trim() = "" Then Edit(EndOf(s), 0, "::varchar")
+                Next
+            End Sub
+
             ' UPDATE a SET a.x=... FROM T a INNER JOIN U b ON c [INNER JOIN V c ON d] [WHERE w]
             ' -> UPDATE T a SET x=... FROM U b [INNER JOIN V c ON d] WHERE c [AND (w)]
             Public Overrides Sub ExplicitVisit(node As UpdateStatement)
