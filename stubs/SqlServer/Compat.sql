@@ -8,7 +8,8 @@ CREATE OR REPLACE FUNCTION isnull(varchar, varchar) RETURNS varchar LANGUAGE sql
 CREATE OR REPLACE FUNCTION isnull(varchar, numeric) RETURNS varchar LANGUAGE sql IMMUTABLE AS 'SELECT coalesce($1, $2::varchar)';
 CREATE OR REPLACE FUNCTION isnull(numeric, varchar) RETURNS numeric LANGUAGE sql IMMUTABLE AS 'SELECT coalesce($1, tonum($2))';
 CREATE OR REPLACE FUNCTION len(text) RETURNS int LANGUAGE sql IMMUTABLE AS 'SELECT length(rtrim($1))';
-CREATE OR REPLACE FUNCTION charindex(text, text) RETURNS int LANGUAGE sql IMMUTABLE AS 'SELECT strpos($2, $1)';
+-- An empty search string gives 0, as on SQL Server.
+CREATE OR REPLACE FUNCTION charindex(text, text) RETURNS int LANGUAGE sql IMMUTABLE AS 'SELECT CASE WHEN $1 = '''' THEN 0 ELSE strpos($2, $1) END';
 CREATE OR REPLACE FUNCTION isnumeric(text) RETURNS int LANGUAGE sql IMMUTABLE
   AS $$SELECT CASE WHEN $1 ~ '^\s*[-+]?(\d+\.?\d*|\.\d+)([eE][-+]?\d+)?\s*$' THEN 1 ELSE 0 END$$;
 CREATE OR REPLACE FUNCTION isnumeric(numeric) RETURNS int LANGUAGE sql IMMUTABLE AS 'SELECT CASE WHEN $1 IS NULL THEN 0 ELSE 1 END';
@@ -23,15 +24,17 @@ CREATE OR REPLACE FUNCTION str(float8, int DEFAULT 10, int DEFAULT 0) RETURNS te
 CREATE OR REPLACE FUNCTION datalength(bytea) RETURNS int LANGUAGE sql IMMUTABLE AS 'SELECT octet_length($1)';
 CREATE OR REPLACE FUNCTION datalength(text) RETURNS int LANGUAGE sql IMMUTABLE AS 'SELECT octet_length($1)';
 CREATE OR REPLACE FUNCTION round(float8, int) RETURNS float8 LANGUAGE sql IMMUTABLE AS 'SELECT round($1::numeric, $2)::float8';
--- + joins strings; with a number on either side it adds, the text converted to the number.
-CREATE OR REPLACE FUNCTION vv_add(varchar, varchar) RETURNS varchar LANGUAGE sql IMMUTABLE AS 'SELECT $1::text || $2';
+-- + joins strings; varchar joined to varchar (or a literal) stays varchar, as on SQL Server, so the result still
+-- compares by the = and <> below (a code padded with spaces matches the code). With a number on either side it adds,
+-- the text converted to the number.
+CREATE OR REPLACE FUNCTION vc_cat(varchar, varchar) RETURNS varchar LANGUAGE sql IMMUTABLE AS 'SELECT ($1::text || $2::text)::varchar';
 CREATE OR REPLACE FUNCTION tn_add(varchar, numeric) RETURNS numeric LANGUAGE sql IMMUTABLE AS 'SELECT tonum($1) + $2';
 CREATE OR REPLACE FUNCTION nt_add(numeric, varchar) RETURNS numeric LANGUAGE sql IMMUTABLE AS 'SELECT $1 + tonum($2)';
 DO $$ BEGIN
   CREATE OPERATOR + (LEFTARG = text, RIGHTARG = text, FUNCTION = textcat);
 EXCEPTION WHEN duplicate_function THEN NULL; END $$;
 DO $$ BEGIN
-  CREATE OPERATOR + (LEFTARG = varchar, RIGHTARG = varchar, FUNCTION = vv_add);
+  CREATE OPERATOR + (LEFTARG = varchar, RIGHTARG = varchar, FUNCTION = vc_cat);
 EXCEPTION WHEN duplicate_function THEN NULL; END $$;
 DO $$ BEGIN
   CREATE OPERATOR + (LEFTARG = varchar, RIGHTARG = numeric, FUNCTION = tn_add);
@@ -46,6 +49,17 @@ DO $$ BEGIN
   CREATE OPERATOR = (LEFTARG = varchar, RIGHTARG = varchar, FUNCTION = ci_eq, COMMUTATOR = =, NEGATOR = <>);
   CREATE OPERATOR <> (LEFTARG = varchar, RIGHTARG = varchar, FUNCTION = ci_ne, COMMUTATOR = <>, NEGATOR = =);
 EXCEPTION WHEN duplicate_function THEN NULL; END $$;
+-- < > <= >= on text (also between) as that collation orders: case and trailing spaces do not count. Without them a
+-- quoted literal next to a text column would be taken for a number by the text/number operators below.
+DO $$ DECLARE o text; n text; BEGIN
+  FOREACH o IN ARRAY ARRAY['<', '>', '<=', '>='] LOOP
+    n := CASE o WHEN '<' THEN 'lt' WHEN '>' THEN 'gt' WHEN '<=' THEN 'le' ELSE 'ge' END;
+    EXECUTE format('CREATE OR REPLACE FUNCTION ci_%s(varchar, varchar) RETURNS bool LANGUAGE sql IMMUTABLE AS ''SELECT lower(rtrim($1)) %s lower(rtrim($2))''', n, o);
+    BEGIN
+      EXECUTE format('CREATE OPERATOR %s (LEFTARG = varchar, RIGHTARG = varchar, FUNCTION = ci_%s)', o, n);
+    EXCEPTION WHEN duplicate_function THEN NULL; END;
+  END LOOP;
+END $$;
 -- Text compared with a number: the text is converted to the number, as SQL Server does.
 DO $$ DECLARE o text; n text; BEGIN
   FOREACH o IN ARRAY ARRAY['=', '<>', '<', '>', '<=', '>='] LOOP
