@@ -249,7 +249,7 @@ Namespace DrareLix
             Public Overrides Sub Visit(node As BooleanComparisonExpression)
                 For Each e In {node.FirstExpression, node.SecondExpression}
                     Dim s = TryCast(e, StringLiteral)
-                    If s IsNot Nothing AndAlso s.Value.Trim() = "" Then Edit(EndOf(s), 0, "::varchar")
+                    If s IsNot Nothing AndAlso s.Value.Trim() = "" Then Edit(EndOf(s), 0, "::varchar ")
                 Next
             End Sub
 
