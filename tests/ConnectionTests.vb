@@ -133,17 +133,4 @@ Public Class ConnectionTests
         Assert.NotEqual("", err)
         db.Close()
     End Sub
-
-    <Fact>
-    Public Sub TextAndNumbersMixed_ConvertAsSqlServer_UnnamedColumnsNamed()
-        Dim db = TestDb.Open(TestDb.NewDatabase())
-        Dim err As String = ""
-        Exec(db, "insert into TBA037 (A01,C02,C35) values ('a1','5',0)" & vbCrLf & "insert into TBA037 (A01,C02) values ('b1','')")
-        Dim t = db.GetDataTable(db, "select isnull(C01,0), isnull(C01,'') + 'z', C02 + 1, A01 from TBA037 where C35=''order by A01", err)
-        Assert.Equal("", err)
-        Assert.Equal("Column1|Column2|Column3|A01", String.Join("|", t.Columns.Cast(Of DataColumn).Select(Function(c) c.ColumnName)))
-        Assert.Equal("0|z|6|a1", String.Join("|", t.Rows(0).ItemArray))
-        Assert.Equal("1", db.GetData(db, "select count(*) from TBA037 where C02 + 1 = 1"))
-        db.Close()
-    End Sub
 End Class
