@@ -40,12 +40,14 @@ Public Class StockReportTests
         Dim bl As New Bislogic, m As New DataTable, d As New DataTable, msg = ""
         Assert.True(bl.fun_prnStockChangeList(db, "2026/01/10", "2026/01/31", "A", "X1", "", "", m, d, msg), msg)
         Assert.Equal("X1 Bolt pcs", Table(m))
+        Assert.Equal("X1", m.Rows(0)("item"))
         Assert.Equal(7, d.Rows.Count)
         Assert.Equal("10 -4 1 6 -2 2 4", String.Join(" ", d.Rows.Cast(Of DataRow).Select(Function(r) CDbl(r("Qty")))))
         Assert.Equal("Amy", d.Rows(6)("EmpName"))
         Assert.True(bl.fun_prnStockList(db, "2026/01/01", "2026/01/31", "A", "X1", "", "D1", "", m, d, msg), msg)
         Assert.Equal("G1 6 Main", String.Join(" ", d.Rows(0)("SN"), CDbl(d.Rows(0)("Qty")), d.Rows(0)("WhName")))
         Assert.Equal(1, d.Rows.Count)
+        Assert.Equal("X1", m.Rows(0)("item"))
     End Sub
 
     <Fact>

@@ -199,7 +199,10 @@ Namespace DrareLix
                 If q IsNot node Then Return
                 Dim k = 0
                 For Each e In node.SelectElements.OfType(Of SelectScalarExpression)()
-                    If e.ColumnName Is Nothing AndAlso Not TypeOf e.Expression Is ColumnReferenceExpression Then
+                    ' A column in parentheses, as distinct(a.item), keeps the column's name.
+                    Dim x = e.Expression
+                    While TypeOf x Is ParenthesisExpression : x = DirectCast(x, ParenthesisExpression).Expression : End While
+                    If e.ColumnName Is Nothing AndAlso Not TypeOf x Is ColumnReferenceExpression Then
                         k += 1 : Edit(EndOf(e), 0, " AS ""Column" & k & """")
                     End If
                 Next
