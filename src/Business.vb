@@ -1652,7 +1652,7 @@ Public Class Business
         End If
 
         Try
-            SQL = " Select b.C01 as Item,sum(b.C04) as InQty,a.C18 as 出庫倉庫,a.C06 as 入庫倉庫,a.C01 as newDay,a.C07 as 調撥單號"
+            SQL = " Select b.C01 as Item,sum(b2.C07) as InQty,a.C18 as 出庫倉庫,a.C06 as 入庫倉庫,a.C01 as newDay,a.C07 as 調撥單號"
             SQL += ",b2.C03 as 批號,b2.C04 as 有效日"
             SQL += " from TBB014 a "
             SQL += " inner join TBB015 b on a.A01=b.A01 and a.A02=b.A02"

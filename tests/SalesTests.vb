@@ -243,8 +243,9 @@ Public Class SalesTests
         Put(db, "TBB009R", "A01=R1", "A02=A", "C01=2026/12/13", "C43=W1")
         Put(db, "TBB011R", "A01=R1", "A02=A", "A03=1", "C01=P2", "C02=1")
         Put(db, "TBB014", "A01=I1", "A02=A", "C01=2026/12/14", "C06=W1", "C18=W2")
-        Put(db, "TBB015", "A01=I1", "A02=A", "A03=1", "C01=P1", "C04=4")
+        Put(db, "TBB015", "A01=I1", "A02=A", "A03=1", "C01=P1", "C04=6")
         Put(db, "TBB015GS", "A01=I1", "A02=A", "A03=1", "C01=P1", "C02=W2", "C03=B9", "C04=2027/01/31", "C07=4")
+        Put(db, "TBB015GS", "A01=I1", "A02=A", "A03=1", "C01=P1", "C02=W2", "C03=B8", "C04=2027/02/28", "C07=2")
         Dim biz As New Business, id(3) As String, err(3) As String
         Dim ok = {biz.fun_OrderToAllocation(db, "O1", "W2", "2026/12/11", id(0), "", "u1", err(0)),
                   biz.fun_SalesToAllocation(db, "S1", "W2", id(1), "", "u1", err(1)),
@@ -260,9 +261,10 @@ Public Class SalesTests
         Assert.Equal(n & "0001," & n & "0002," & n & "0003," & n & "0004", String.Join(",", id))
         Assert.Equal("2026/12/11,W2,W1,O1,B;2026/12/12,W2,W1,S1,C;2026/12/13,W1,W2,R1,D;2026/12/14,W2,W1,I1,E",
                      Lines(db, "select C01,C02,C03,C06,C07 from TBB107 where C08<>'' order by A01"))
-        Assert.Equal("P1,3;P2,2;P3,1;P2,1;P1,4", Lines(db, "select C01,C02 from TBB108 order by A01,C01"))
-        Assert.Equal("P1,W1,7;P1,W2,3;P2,W1,1;P2,W2,4;P3,W1,1;P3,W2,-1", Lines(db, "select A01,A03,C01 from TBB005 order by A01,A03"))
-        Assert.Equal("P1,W1,B9,4;P1,W2,B9,-4", Lines(db, "select A01,A03,A04,C01 from TBB005GS order by A03"))
+        ' The goods receipt's line of 6 came as two lots, 4 and 2: each lot moves its own quantity.
+        Assert.Equal("P1,3;P2,2;P3,1;P2,1;P1,2;P1,4", Lines(db, "select C01,C02 from TBB108 order by A01,C01,C02"))
+        Assert.Equal("P1,W1,9;P1,W2,1;P2,W1,1;P2,W2,4;P3,W1,1;P3,W2,-1", Lines(db, "select A01,A03,C01 from TBB005 order by A01,A03"))
+        Assert.Equal("P1,W1,B8,2;P1,W1,B9,4;P1,W2,B8,-2;P1,W2,B9,-4", Lines(db, "select A01,A03,A04,C01 from TBB005GS order by A03,A04"))
         Assert.Equal(String.Join(",", id.Skip(1)), Q(db, "select C50 from TBB009") & "," & Q(db, "select C50 from TBB009R") & "," & Q(db, "select C07 from TBB014"))
     End Sub
 
