@@ -64,7 +64,7 @@ Partial Public Class Bfun
                 ' 1.25 with factor 0.5 gives 2 units and a remainder of 1.25 - 1.0 = 0.25.
                 If ls換算數 < 1 Then
 
-                    lDec單位餘額數 = lDec數量 - (ref單位數 * fun_App1.CDBL_X(ls換算數))
+                    lDec單位餘額數 = lDec數量 - (fun_App1.DEC_X(ref單位數) * fun_App1.DEC_X(ls換算數))
                     ref單位餘額數 = lDec單位餘額數.ToString()
 
                 Else

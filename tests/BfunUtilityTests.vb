@@ -12,6 +12,7 @@ Public Class BfunUtilityTests
         Assert.Equal("2箱", b.fun_Unit_Conversion("48", "24", "罐", "箱", units, rest))
         Assert.Equal("2箱0.25罐", b.fun_Unit_Conversion(1.25, 0.5, "罐", "箱", units, rest))
         Assert.Equal("0.25", rest)
+        Assert.Equal("3箱0.1罐", b.fun_Unit_Conversion(1.3, 0.4, "罐", "箱", units, rest))
         ' no factor: own unit, truncated; zero gives ""
         Assert.Equal("2罐", b.fun_Unit_Conversion(2.7, "", "罐", "箱", units, rest))
         Assert.Equal("", b.fun_Unit_Conversion(0, "", "罐", "箱", units, rest))
