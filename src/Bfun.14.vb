@@ -181,7 +181,7 @@ Partial Public Class Bfun
             End If
 
             ' InvariantCulture keeps "/" as the date separator whatever the machine culture is.
-            Dim nn As String = System.DateTime.Now.ToString("yyyy/MM/dd hh:mm:ss", System.Globalization.CultureInfo.InvariantCulture)
+            Dim nn As String = System.DateTime.Now.ToString("yyyy/MM/dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture)
 
             strSql = " insert into TBC100 (A01,C01,C02,C03,C04,C05,C06) "
             strSql = strSql & String.Format(" select {0},A01,C09,{1},{2},'',C06 from TBA011 ", DB.sqlstr(strA01, True), DB.sqlstr(nn, False), DB.sqlstr("WebAPI", False))

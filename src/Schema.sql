@@ -1552,7 +1552,7 @@ CREATE TABLE TBBCostAvg (
 );
 
 CREATE TABLE TBC100 (
-    A01 varchar(255),
+    A01 int,
     C01 varchar(255),
     C02 varchar(255),
     C03 varchar(255),

@@ -185,13 +185,20 @@ Public Class BfunItemTests
     Public Sub PriceChange_LogsCurrentPrices()
         Dim db = NewDb("insert into TBA011 (A01,C06,C09) values ('P1',90,100)",
                        "insert into TBA011 (A01,C06,C09) values ('P2',45,50)")
-        Dim b As New Bfun, msg As String = ""
+        Dim b As New Bfun, msg As String = "", before = Date.Now.AddSeconds(-1)
         Assert.True(b.fun_商品售價異動(db, "P1", msg), msg)
         Assert.True(b.fun_商品售價異動(db, "P2", msg), msg)
         Assert.True(b.fun_商品售價異動(db, "NONE", msg), msg)
         Assert.True(b.fun_商品售價異動(db, " ", msg), msg)
         Dim dt = db.GetDataTable(db, "select A01,C01,C02,C04,C06 from TBC100 order by A01", "")
         Assert.Equal({"1|P1|100|WebAPI|90", "2|P2|50|WebAPI|45"}, dt.AsEnumerable.Select(Function(r) String.Format("{0:0}|{1}|{2:0}|{3}|{4:0}", CDec(r(0)), r(1), CDec(r(2)), r(3), CDec(r(4)))).ToArray)
+        ' Past 9 the numbers go on (10, 11); the stamp is on the 24-hour clock.
+        For i = 3 To 11
+            Assert.True(b.fun_商品售價異動(db, "P1", msg), msg)
+        Next
+        Assert.Equal("11", db.GetData(db, "select count(distinct A01) from TBC100", False))
+        Dim stamp = Date.ParseExact(db.GetData(db, "select C03 from TBC100 where A01=11", False), "yyyy/MM/dd HH:mm:ss", Globalization.CultureInfo.InvariantCulture)
+        Assert.InRange(stamp, before, Date.Now)
         db.Close()
     End Sub
 
