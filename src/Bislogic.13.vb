@@ -11,7 +11,7 @@ Partial Public Class Bislogic
     ''' read. Returns True once every chosen block has run, and False at the first statement that
     ''' throws.
     ''' </summary>
-    Public Function fun_stockUniteCostList(ByRef DB As ClassDB, ByVal byDayL As String, ByVal byDayR As String, ByVal byinComboType As String, ByVal byinWH As String, ByVal bytxtKW As String, ByVal byCheckBox01 As Boolean, ByVal byCheckBox02 As Boolean, ByVal byCheckBox03 As Boolean, ByVal byCheckBox04 As Boolean, ByVal byCheckBox05 As Boolean, ByVal byCheckBox06 As Boolean, ByVal byCheckBox07 As Boolean, ByVal byCheckBox08 As Boolean, ByVal byCheckBox09 As Boolean, ByVal byCheckBox10 As Boolean, ByVal byCheckBox11 As Boolean, ByVal byCheckBox12 As Boolean, ByVal referrMessage As String) As Boolean
+    Public Function fun_stockUniteCostList(ByRef DB As ClassDB, ByVal byDayL As String, ByVal byDayR As String, ByVal byinComboType As String, ByVal byinWH As String, ByVal bytxtKW As String, ByVal byCheckBox01 As Boolean, ByVal byCheckBox02 As Boolean, ByVal byCheckBox03 As Boolean, ByVal byCheckBox04 As Boolean, ByVal byCheckBox05 As Boolean, ByVal byCheckBox06 As Boolean, ByVal byCheckBox07 As Boolean, ByVal byCheckBox08 As Boolean, ByVal byCheckBox09 As Boolean, ByVal byCheckBox10 As Boolean, ByVal byCheckBox11 As Boolean, ByVal byCheckBox12 As Boolean, ByRef referrMessage As String) As Boolean
         Try
             Dim Sqlstr As String
             Dim SqlStr_Emp As String = ""

@@ -53,13 +53,14 @@ Public Class StockReportTests
     <Fact>
     Public Sub UniteCostList_SumsEachTickedBox()
         Dim db = ReportDb()
-        Dim bl As New Bislogic, f = False
+        Dim bl As New Bislogic, f = False, msg = ""
         Dim sums = "select Item,sum(SaleQty),sum(RSaleQty),sum(InvtryC),sum(UnInvtryC),sum(調出數量),sum(調入數量),sum(進貨數量),sum(盤點數量)" &
                    " from #prnItemSaleMoth group by store,Item order by Item"
         Assert.True(bl.fun_stockUniteCostList(db, "2026/01/01", "2026/01/31", "", "", "", f, f, f, f, f, f, f, f, f, f, f, True, ""))
         Assert.Equal("X1 4 1 1 3 2 2 12 6|X2 0 0 0 0 0 0 5 0", Table(db, sums))
-        ' The table stays for the caller: a second call on it fails until it is dropped.
-        Assert.False(bl.fun_stockUniteCostList(db, "2026/01/01", "2026/01/31", "", "", "", f, f, f, f, f, f, True, f, f, f, f, f, ""))
+        ' The table stays for the caller: a second call on it fails, with its message, until it is dropped.
+        Assert.False(bl.fun_stockUniteCostList(db, "2026/01/01", "2026/01/31", "", "", "", f, f, f, f, f, f, True, f, f, f, f, f, msg))
+        Assert.NotEqual("", msg)
         Exec(db, "drop table #prnItemSaleMoth")
         Assert.True(bl.fun_stockUniteCostList(db, "2026/01/01", "2026/01/31", "K1", "W1", "Bo", f, f, f, f, f, f, True, f, True, f, f, f, ""))
         Assert.Equal("X1 4 1 0 0 0 0 12 0", Table(db, sums))
