@@ -52,7 +52,7 @@ Public Class BImages
 
                 readLen = 0
                 Dim bytes() As Byte, segLen As Integer
-                Dim fb As New FileStream(updesFile, FileMode.Create)
+                Using fb As New FileStream(updesFile, FileMode.Create)
                 Do While readLen < iLen
                     ' For example, 300000 bytes are read as 131072, 131072 and then 37856.
                     segLen = IIf(iLen - readLen >= Cln, Cln, iLen - readLen)
@@ -62,6 +62,7 @@ Public Class BImages
                     readLen += segLen
                 Loop
                 fb.Close()
+                End Using
             End If
 
 
