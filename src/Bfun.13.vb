@@ -349,6 +349,9 @@ Partial Public Class Bfun
             refStatuscode = "xx"
             errMessage = Err.Description
             Return False
+        Finally
+            If streamReader IsNot Nothing Then streamReader.Close()
+            If myResponse IsNot Nothing Then myResponse.Close()
         End Try
     End Function
 
