@@ -513,6 +513,7 @@ Partial Public Class Bfun
             ' This runs on every exit from the main Try, early returns included.
             ' TBA160_整理可用_200528 is left in place so that later calls with by_int_first not 0 can
             ' reuse it. The returns before this Try drop nothing.
+            sbSql.Clear()
             sbSql.AppendLine("Drop table " & Ft_Tb(DB.PubDBType, "Item_2529"))
             sbSql.AppendLine("Drop table " & Ft_Tb(DB.PubDBType, "TBA160_Temp模式_200528"))
             sbSql.AppendLine("Drop table " & Ft_Tb(DB.PubDBType, "TBA160_Temp模式_200627"))

@@ -597,6 +597,7 @@ Partial Public Class Bfun
         Finally
             ' Runs on every exit from this block, including the early returns, so the work tables
             ' are dropped whichever path was taken.
+            s1.Clear()
             s1.AppendLine("Drop table " & Ft_Tb(DB.PubDBType, "TBA160_整理可用_200528"))
             s1.AppendLine("Drop table " & Ft_Tb(DB.PubDBType, "Item_2529"))
             s1.AppendLine("Drop table " & Ft_Tb(DB.PubDBType, "TBA160_Temp模式_200528"))
