@@ -89,7 +89,7 @@ Partial Public Class Bfun
                                             refdtItem.Rows(i)("DisDelID") = ""
                                             refdtItem.Rows(i)("C11") = ""
                                             refdtItem.Rows(i)("C03") = Fun_Days.RoundS(refdtItem.Rows(i)("DefAmt"), DB.intRound)
-                                            refdtItem.Rows(i)("C04") = Fun_Days.RoundS(fun_App1.CDBL_X(refdtItem.Rows(i)("DefAmt")) * fun_App1.CDBL_X(refdtItem.Rows(i)("C02")), DB.intRound)
+                                            refdtItem.Rows(i)("C04") = Fun_Days.RoundS(fun_App1.CDBL_X(refdtItem.Rows(i)("DefAmt")) * fun_App1.CDBL_X(refdtItem.Rows(i)("C02")), DB.intRound_金額)
                                             If fun_App1.CDBL_X(refdtItem.Rows(i)("DefAmt")) = 0 Then refdtItem.Rows(i)("C06") = "0" Else refdtItem.Rows(i)("C06") = 100
                                     End Select
                                 End If

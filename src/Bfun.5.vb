@@ -100,9 +100,9 @@ Partial Public Class Bfun
                                 refdtItem.Rows(intI).Item("C11") = ""
 
                                 ' This restores list price: C03 becomes DefAmt, and C04 becomes
-                                ' DefAmt × C02 rounded with DB.intRound, e.g. 25 × 3 = 75.
+                                ' DefAmt × C02 rounded with DB.intRound_金額, e.g. 25 × 3 = 75.
                                 refdtItem.Rows(intI).Item("C03") = RoundS(refdtItem.Rows(intI).Item("DefAmt"), DB.intRound)
-                                refdtItem.Rows(intI).Item("C04") = RoundS(CDBL_X(refdtItem.Rows(intI).Item("DefAmt")) * CDBL_X(refdtItem.Rows(intI).Item("C02")), DB.intRound)
+                                refdtItem.Rows(intI).Item("C04") = RoundS(CDBL_X(refdtItem.Rows(intI).Item("DefAmt")) * CDBL_X(refdtItem.Rows(intI).Item("C02")), DB.intRound_金額)
                                 ' C06 becomes 100, except for a zero-priced item, which gets 0.
                                 If CDBL_X(refdtItem.Rows(intI).Item("DefAmt")) = 0 Then
                                     refdtItem.Rows(intI).Item("C06") = "0"
