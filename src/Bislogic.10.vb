@@ -150,6 +150,10 @@ Partial Public Class Bislogic
             strSQl &= " left join TBA105 c on b.C07=c.A01) order by a.item "
             ' The caller's master table is replaced by the returned table, not filled.
             refdtMaster = DB.GetDataTable(DB, strSQl, errMessage)
+            If errMessage <> "" Then
+                Err.Description = errMessage
+                Err.Raise(1)
+            End If
 
             strSQl = " select a.*,b.C02 as EmpName,c.C01 as WhName from ((" & Ft_TableTemp(DB.PubDBType, "prnItemList") & " a "
             strSQl &= " left join TBA007 b on a.Emp=b.A01)"
@@ -158,6 +162,10 @@ Partial Public Class Bislogic
             ' same order.
             strSQl &= " order by a.days,a.createDay,a.sno,a.SN"
             refdtDtill = DB.GetDataTable(DB, strSQl, errMessage)
+            If errMessage <> "" Then
+                Err.Description = errMessage
+                Err.Raise(1)
+            End If
 
             sql.Clear()
             sql.AppendLine("Drop table " & Ft_Tb(DB.PubDBType, "prnItemList"))
@@ -252,12 +260,20 @@ Partial Public Class Bislogic
             strSQl &= " left join TBA011 b on a.Item=b.A01 ) "
             strSQl &= " left join TBA105 c on b.C07=c.A01) order by a.item "
             refdtMaster = DB.GetDataTable(DB, strSQl, errMessage)
+            If errMessage <> "" Then
+                Err.Description = errMessage
+                Err.Raise(1)
+            End If
 
             strSQl = " select a.*,b.C02 as EmpName,c.C01 as WhName from ((" & Ft_TableTemp(DB.PubDBType, "prnItemList") & " a "
             strSQl &= " left join TBA007 b on a.Emp=b.A01)"
             strSQl &= " left join TBA106 c on a.WhID=c.A01)"
             strSQl &= " order by a.days,a.createDay,a.sno,a.SN"
             refdtDtill = DB.GetDataTable(DB, strSQl, errMessage)
+            If errMessage <> "" Then
+                Err.Description = errMessage
+                Err.Raise(1)
+            End If
 
             sql.Clear()
             sql.AppendLine("Drop table " & Ft_Tb(DB.PubDBType, "prnItemList"))
