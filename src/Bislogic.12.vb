@@ -26,19 +26,19 @@ Partial Public Class Bislogic
         ' Only the first row is read. If the table is empty, every field keeps its previous value,
         ' or Nothing if it was never loaded.
         If PubDataTable.Rows.Count > 0 Then
-            Pri_TBA110C01 = CStr(PubDataTable.Rows(0).Item("C01"))
-            Pri_TBA110C02 = CStr(PubDataTable.Rows(0).Item("C02"))
-            Pri_TBA110C03 = CStr(PubDataTable.Rows(0).Item("C03"))
-            Pri_TBA110C04 = CStr(PubDataTable.Rows(0).Item("C04"))
-            Pri_TBA110C05 = CStr(PubDataTable.Rows(0).Item("C05"))
-            Pri_TBA110C06 = CStr(PubDataTable.Rows(0).Item("C06"))
-            Pri_TBA110C07 = CStr(PubDataTable.Rows(0).Item("C07"))
-            Pri_TBA110C08 = CStr(PubDataTable.Rows(0).Item("C08"))
-            Pri_TBA110C09 = CStr(PubDataTable.Rows(0).Item("C09"))
-            Pri_TBA110C10 = CStr(PubDataTable.Rows(0).Item("C10"))
-            Pri_TBA110C11 = CStr(PubDataTable.Rows(0).Item("C11"))
-            Pri_TBA110C12 = CStr(PubDataTable.Rows(0).Item("C12"))
-            Pri_TBA110C13 = CStr(PubDataTable.Rows(0).Item("C13"))
+            Pri_TBA110C01 = Convert.ToString(PubDataTable.Rows(0).Item("C01"))
+            Pri_TBA110C02 = Convert.ToString(PubDataTable.Rows(0).Item("C02"))
+            Pri_TBA110C03 = Convert.ToString(PubDataTable.Rows(0).Item("C03"))
+            Pri_TBA110C04 = Convert.ToString(PubDataTable.Rows(0).Item("C04"))
+            Pri_TBA110C05 = Convert.ToString(PubDataTable.Rows(0).Item("C05"))
+            Pri_TBA110C06 = Convert.ToString(PubDataTable.Rows(0).Item("C06"))
+            Pri_TBA110C07 = Convert.ToString(PubDataTable.Rows(0).Item("C07"))
+            Pri_TBA110C08 = Convert.ToString(PubDataTable.Rows(0).Item("C08"))
+            Pri_TBA110C09 = Convert.ToString(PubDataTable.Rows(0).Item("C09"))
+            Pri_TBA110C10 = Convert.ToString(PubDataTable.Rows(0).Item("C10"))
+            Pri_TBA110C11 = Convert.ToString(PubDataTable.Rows(0).Item("C11"))
+            Pri_TBA110C12 = Convert.ToString(PubDataTable.Rows(0).Item("C12"))
+            Pri_TBA110C13 = Convert.ToString(PubDataTable.Rows(0).Item("C13"))
             ' Only C05, C06, C07, C09, C10 and C11 are forced to "0" when not numeric, so they can
             ' be converted to numbers later without failing; the other fields keep whatever text
             ' was read.

@@ -69,8 +69,8 @@ Public Class StockReportTests
     <Fact>
     Public Sub ReorderPoint_FromSalesOfTheLastPeriods()
         Dim db = NewDb()
-        ' Monthly, 3 periods, the largest month, factors 1, no add-ons.
-        Row(db, "TBA110", "C01,C02,C03,C04,C05,C06,C07,C08,C09,C10,C11,C12,C13", "B", "3", "A", "1", "0", "0", "0", "", 0, "1", "0", "", "")
+        ' Monthly, 3 periods, the largest month, factors 1, no add-ons; C13 never set (null).
+        Row(db, "TBA110", "C01,C02,C03,C04,C05,C06,C07,C08,C09,C10,C11,C12,C13", "B", "3", "A", "1", "0", "0", "0", "", 0, "1", "0", "", DBNull.Value)
         For Each i In {({"X1", "Y"}), ({"X2", "Y"}), ({"X3", "D"})}
             Row(db, "TBA011", "A01,C01,C04,C07,C17,C27,C38,C48,C51,C56", i(0), i(0), "K1", "U1", "", "N", "", i(1), "N", "N")
         Next
