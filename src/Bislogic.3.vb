@@ -235,6 +235,9 @@ Partial Public Class Bislogic
         Dim sqlstring As New StringBuilder
         Dim strWH_T As String = ""
         Try
+            sqlstring.AppendLine(" drop table " & Ft_Tb(DB.PubDBType, "InvQty_Gy_220928"))
+            Exec_Sql(DB, sqlstring, 0, False, "")
+            sqlstring.Clear()
             ' C06, C07 and C08 are set only on newly inserted rows. Matched rows keep their stored
             ' C07 and C08.
             mySql = " select A01,A02,A03,A04,A05,A06,A07,sum(C01) as C01,'" & getDayyyyyMMddHHmmssfff() & "' as C02"

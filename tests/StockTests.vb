@@ -162,6 +162,8 @@ Public Class StockTests
     Public Sub StockEditGS_TransferAndRefusals()
         Dim db = NewDb()
         Row(db, "TBB108GS", "A01,A02,C01,C02,C03,C04,C05,C06,C07,C09", "T1", 2, "X1", "W1", "L1", "2027/01/01", "", "", 3, "W2")
+        ' A work table left by an earlier failed posting is dropped first.
+        Exec(db, "select 1 as x into #InvQty_Gy_220928")
         Dim bl As New Bislogic, msg = ""
         Assert.True(bl.fun_stockEdit_GS(db, "TBB108GS", "", "2026/12/01", -1, "T1", "U1", msg), msg)
         Assert.Equal(-3.0, Lot(db, "W1", "L1"))
