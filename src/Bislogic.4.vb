@@ -33,7 +33,7 @@ Partial Public Class Bislogic
             ' insert below must list its columns in that same order.
             strSql = strSql & " into " & fun_TQL.Ft_Tb(DB.PubDBType, "TBB005GS_23919")
             ' Opening balances only count TBB007GS rows that have a matching TBB006 header.
-            strSql = strSql & " from TBB006 a inner join TBB007GS b on a.A01=b.A01"
+            strSql = strSql & " from TBB006 a inner join TBB007GS b on a.A01=b.A01 and a.A02=b.A02"
             strSql = strSql & " group by b.C01,b.C02,b.C03,b.C04,b.C05,b.C06"
             DB.objCmd.CommandText = strSql
             DB.objCmd.ExecuteNonQuery()

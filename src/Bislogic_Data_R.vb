@@ -303,7 +303,7 @@ Partial Public Class Bislogic
                 strSQL = strSQL & "b.C03 as 批號,"
                 strSQL = strSQL & "b.C04 as 有效日,"
                 strSQL = strSQL & "7,a.C17,a.C18"
-                strSQL = strSQL & " from TBB006 a inner join TBB007GS b on a.a01=b.a01 "
+                strSQL = strSQL & " from TBB006 a inner join TBB007GS b on a.a01=b.a01 and a.a02=b.a02 "
                 strSQL = strSQL & " Where a.C01 between " & DB.sqlstr(strUday, False) & " and " & DB.sqlstr(strBDay, False)
                 If Fun_Days.Trim(strWH) <> "" Then
                     strSQL = strSQL & String.Format(" and a.C13={0} ", DB.sqlstr(strWH, False))

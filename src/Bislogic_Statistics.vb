@@ -98,7 +98,7 @@ Partial Public Class Bislogic
                 stb.AppendLine("(" & strsql & ")+")
 
                 strsql = "select " & Ft_IIF_ISnull_Sum(DB.PubDBType, "b.C07") & " from TBB006 a  "
-                strsql &= " inner join TBB007GS b on a.A01=b.A01 "
+                strsql &= " inner join TBB007GS b on a.A01=b.A01 and a.A02=b.A02 "
                 strsql &= " where a.C01 < {0} and b.C01={1}"
                 strsql &= String.Format(" and b.C03={0}", DB.sqlstr(str批號))
                 strsql &= String.Format(" and b.C04={0}", DB.sqlstr(str有效日))
@@ -209,7 +209,7 @@ Partial Public Class Bislogic
                 bleQty += DB.GetData(DB, strsql)
 
                 strsql = "select " & Ft_IIF_ISnull_Sum(DB.PubDBType, "b.C07") & " from TBB006 a  "
-                strsql &= " inner join TBB007GS b on a.A01=b.A01 "
+                strsql &= " inner join TBB007GS b on a.A01=b.A01 and a.A02=b.A02 "
                 strsql &= " where a.C01 < {0} and b.C01={1}"
                 strsql &= String.Format(" and b.C03={0}", DB.sqlstr(str批號))
                 strsql &= String.Format(" and b.C04={0}", DB.sqlstr(str有效日))

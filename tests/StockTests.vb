@@ -312,6 +312,8 @@ Friend Module StockDb
         Row(db, "TBB011R", "A01,A02,A03,C01,C02", "Q1", "A", 1, "X1", 1)
         Row(db, "TBB006", "A01,A02,C01,C13,C03,C09", "G1", "A", "2026/01/12", "W1", "001", "E1")
         Row(db, "TBB007", "A01,A02,A03,C01,C02", "G1", "A", 1, "X1", 6)
+        ' Another store's stock-take under the same number, with no lines of its own.
+        Row(db, "TBB006", "A01,A02,C01,C13,C03,C09", "G1", "B", "2026/01/12", "W1", "001", "E1")
         Row(db, "TBB107", "A01,C01,C02,C03,C07", "T1", "2026/01/15", "W1", "W2", "A")
         Row(db, "TBB108", "A01,A02,C01,C02", "T1", 1, "X1", 2)
         Row(db, "TBB014", "A01,A02,C01,C18,C11,C31,C26", "R2", "A", "2026/01/20", "W1", "E1", "", "")
