@@ -61,6 +61,8 @@ Partial Public Class Bislogic
                 sSQL01 += " group by a.C04,b.C15,b.C17"
                 dt2_A01 = DB.GetDataTable(DB, sSQL01, Error01)
                 If Error01.Trim <> "" Then
+                    DB.objCmd.CommandText = " Drop Table " + fun_TQL.Ft_Tb(DB.PubDBType, "B147_Code_211007")
+                    DB.objCmd.ExecuteNonQuery()
                     Err.Description = Error01
                     Err.Raise(1)
                 End If
@@ -99,6 +101,8 @@ Partial Public Class Bislogic
                 sSQL01 += " group by a.C04,b.C15,b.C17"
                 dt2_A01 = DB.GetDataTable(DB, sSQL01, Error01)
                 If Error01.Trim <> "" Then
+                    DB.objCmd.CommandText = " Drop Table " + fun_TQL.Ft_Tb(DB.PubDBType, "B147_Code_211007")
+                    DB.objCmd.ExecuteNonQuery()
                     Err.Description = Error01
                     Err.Raise(1)
                 End If
@@ -306,6 +310,10 @@ Partial Public Class Bislogic
             Dim dt0_C35 As New DataTable
             sSQL01 = " Select * from " + fun_TQL.Ft_Tb(DB.PubDBType, "TBA037_C35_240229")
             dt0_C35 = DB.GetDataTable(DB, sSQL01, Error01)
+            If Error01.Trim <> "" Then
+                Err.Description = Error01
+                Err.Raise(1)
+            End If
             For t1 As Integer = 0 To dt0_C35.Rows.Count - 1
                 sSQL01 = String.Format(" update TBA037 set C35={0}", DB.sqlstr(dt0_C35.Rows(t1)("C35"), True))
                 sSQL01 += String.Format(" where A01={0}", DB.sqlstr(dt0_C35.Rows(t1)("A01"), False))
