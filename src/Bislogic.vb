@@ -28,7 +28,7 @@ Partial Public Class Bislogic
         Try
             ' Converts to traditional characters. As in pu_twcn, a failure returns the input
             ' unchanged instead of raising.
-            pu_codingUnite = StrConv(cTextTW, VbStrConv.TraditionalChinese, &H409)
+            pu_codingUnite = StrConv(cTextTW, VbStrConv.TraditionalChinese, &H804)
         Catch ex As Exception
             pu_codingUnite = cTextTW
         End Try
