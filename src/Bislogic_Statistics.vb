@@ -261,6 +261,7 @@ Partial Public Class Bislogic
         Dim str入庫否 As String
         Dim str調整類別 As String
         Dim sqlwhere As String
+        Dim blnTemp As Boolean = False
         Try
 
             ' Certification is checked before any read or write. A failure returns False with its
@@ -298,6 +299,7 @@ Partial Public Class Bislogic
             strsql &= String.Format(" where A01={0}", DB.sqlstr(str單號))
             DB.objCmd.CommandText = strsql
             DB.objCmd.ExecuteNonQuery()
+            blnTemp = True
 
             ' The anti-join on A01, A02 and A03 inserts only keys not yet in TBB005. Existing rows
             ' keep their quantities, and new rows start with book quantity C01 = 0. An item listed
@@ -310,10 +312,12 @@ Partial Public Class Bislogic
             DB.objCmd.CommandText = strsql
             DB.objCmd.ExecuteNonQuery()
 
-            ' The drop runs only if both statements above succeeded. An exception skips it.
+            ' The drop runs here if both statements above succeeded. After an exception the
+            ' handler drops it instead.
             strsql = " drop table " & Ft_Tb(DB.PubDBType, "TBB005Temp170817")
             DB.objCmd.CommandText = strsql
             DB.objCmd.ExecuteNonQuery()
+            blnTemp = False
 
             ' Stamps C02 of this slip's TBB005 rows for the category with the current time. The
             ' join a.A01=b.C01 matches the TBB005 key to the line item.
@@ -352,6 +356,13 @@ Partial Public Class Bislogic
             End Select
         Catch ex As Exception
             ErrMessage = Err.Description
+            If blnTemp Then
+                Try
+                    DB.objCmd.CommandText = " drop table " & Ft_Tb(DB.PubDBType, "TBB005Temp170817")
+                    DB.objCmd.ExecuteNonQuery()
+                Catch
+                End Try
+            End If
             Return False
         End Try
         Return True
