@@ -535,7 +535,7 @@ Public Class ClassDB
             Return True
         Catch ex As Exception
             referrmsg = Err.Description
-            Return True
+            Return False
         End Try
     End Function
     Function Get_Number(ByVal tbname As String, ByVal colname As String, ByVal strcount As Integer, ByRef DB As ClassDB, ByRef referrmsg As String) As String

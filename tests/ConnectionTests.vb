@@ -127,8 +127,8 @@ Public Class ConnectionTests
         db.PuC730 = "7"
         Assert.True(db.Get_ItemNumber(db, no, err), err)
         Assert.Equal("0000124", no)
-        db.PuC730 = "x"                         ' a failure is still reported as success (its Catch returns True)
-        Assert.True(db.Get_ItemNumber(db, no, err))
+        db.PuC730 = "x"
+        Assert.False(db.Get_ItemNumber(db, no, err))
         Assert.Equal("", no)
         Assert.NotEqual("", err)
         db.Close()
