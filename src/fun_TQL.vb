@@ -615,12 +615,16 @@ Module fun_TQL
                     ' piece, so text after the final break is never run.
                     Dim a() As String = sb.ToString.Split(vbNewLine)
                     CkAccSQLarr1(a)
+                    Dim nLast As Integer = UBound(a) - 1
+                    Do While nLast > 0 AndAlso a(nLast) = ""
+                        nLast -= 1
+                    Loop
                     For i = 0 To UBound(a) - 1
                         If a(i) <> "" Then
 
-                            ' With re_tb, the last line-terminated piece fills tbx, so that
-                            ' statement must be the SELECT.
-                            If (i = UBound(a) - 1 And re_tb = True) Then
+                            ' With re_tb, the last non-blank line-terminated piece fills tbx, so
+                            ' that statement must be the SELECT.
+                            If (i = nLast And re_tb = True) Then
 
                                 DB.objCmd.CommandText = a(i)
                                 DB.objAdapt.SelectCommand = DB.objCmd
