@@ -1,4 +1,4 @@
-' Accounting jobs J10-J17, J50, J54 (BACC, Bislogic), each from its public call on a new database.
+' Accounting jobs (BACC, Bislogic), each from its public call on a new database.
 ' Data helpers of the accounting and count-card tests, as a base class so that no names reach the namespace.
 Public MustInherit Class AcctTestBase
     ' A new database with accounting on (TBA001M.C836) and ledger codes in TBA001M and TBB009AC.

@@ -1,4 +1,4 @@
-' Item and price utilities and the recalculations (J24-J30) on the SQL Server stand-in, each on a
+' Item and price utilities and the recalculations on the SQL Server stand-in, each on a
 ' new database with the data the test writes.
 Public Class BfunItemTests
 

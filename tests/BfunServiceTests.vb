@@ -2,7 +2,7 @@ Imports System.Diagnostics
 Imports System.IO
 Imports System.Net
 
-' The web services (J32 TinyURL, J33 Mitake SMS) against the stand-in in stubs/WebServices. Mono reads
+' The web services (TinyURL, Mitake SMS) against the stand-in in stubs/WebServices. Mono reads
 ' application settings from the entry program's .config (here the test host's), so the fixture points
 ' the two settings at the stand-in as a front end's .config would.
 Public Class WebServicesFixture

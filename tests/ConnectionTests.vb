@@ -1,4 +1,4 @@
-''' <summary>J1-J4: ClassDB / ClassMSDB connection, queries, literals and numbering.</summary>
+''' <summary>ClassDB / ClassMSDB connection, queries, literals and numbering.</summary>
 Public Class ConnectionTests
 
     Private Shared Sub Exec(db As ClassDB, sql As String)

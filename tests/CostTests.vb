@@ -1,4 +1,4 @@
-' Item costs (J37-J39): BCostlogic.fun_Cost_Reset, fun_Cost_MobileWeighted, fun_up_Sales_cost,
+' Item costs: BCostlogic.fun_Cost_Reset, fun_Cost_MobileWeighted, fun_up_Sales_cost,
 ' on goods receipts (TBB014/TBB015) and sales (TBB011) written into a new database.
 Public Class CostTests
 

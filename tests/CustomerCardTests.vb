@@ -1,4 +1,4 @@
-' Customers and count-cards J51-J53 (Bislogic), each from its public call on a new database.
+' Customers and count-cards (Bislogic), each from its public call on a new database.
 Public Class CustomerCardTests
     Inherits AcctTestBase
     Private Shared Function CardDb() As ClassDB

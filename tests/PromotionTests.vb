@@ -1,4 +1,4 @@
-' Promotions for a sale (J36): Bfun.fun_CostDownActivity (TBA001M.C791 "A") and
+' Promotions for a sale: Bfun.fun_CostDownActivity (TBA001M.C791 "A") and
 ' fun_CostDownActivity_All (C791 "C"), on promotions written into TBA160-TBA165.
 Public Class PromotionTests
 

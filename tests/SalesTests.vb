@@ -1,4 +1,4 @@
-' Sales jobs of Business (J5-J9), run from their public calls on documents written into a new database.
+' Sales jobs of Business, run from their public calls on documents written into a new database.
 Public Class SalesTests
 
     Private Shared ReadOnly Inv As Globalization.CultureInfo = Globalization.CultureInfo.InvariantCulture
@@ -89,7 +89,7 @@ Public Class SalesTests
         Return Lines(db, "select b.C01,b.C02,b.C03 from TBB154 a inner join TBB155 b on a.A01=b.A01 where a.C17='" & k & "' and a.C18='" & no & "' order by a.A01,b.A02")
     End Function
 
-    ' J5: the quotation becomes the order in place; its stock is ordered, and the deposit brings the deposit
+    ' Quotation to order: the quotation becomes the order in place; its stock is ordered, and the deposit brings the deposit
     ' voucher, the receipt that collects it and the receipt voucher.
     <Fact>
     Public Sub QuotesToOrded_ConvertsInPlace()
@@ -119,7 +119,7 @@ Public Class SalesTests
         Assert.Equal("1101,a,210;1102,b,210", Voucher(db, "S100", rcpt))
     End Sub
 
-    ' J5, foreign: the quotation is copied into a new order at the exchange rate and marked converted.
+    ' Quotation to order, foreign: the quotation is copied into a new order at the exchange rate and marked converted.
     <Fact>
     Public Sub QuotesToOrdedForeign_CopiesAtRate()
         Dim db = NewDb()
@@ -149,7 +149,7 @@ Public Class SalesTests
         Assert.Equal("1101,a,600;1191,b,600", Voucher(db, "S100", Q(db, "select A01 from TBB100")))
     End Sub
 
-    ' J5, foreign with PuC762="A": a fractional total gets a difference line (item 001) that makes it whole.
+    ' Quotation to order, foreign with PuC762="A": a fractional total gets a difference line (item 001) that makes it whole.
     <Fact>
     Public Sub QuotesToOrdedForeign_AddsRoundingLine()
         Dim db = NewDb(decimals:="2", c762:="A")
@@ -165,7 +165,7 @@ Public Class SalesTests
         Assert.Equal("15.15,14.85,30", Lines(db, "select C10,C11,C15 from TBB009L where A01='" & no & "'"))
     End Sub
 
-    ' J5 refusals, before any stock is posted: a quotation already converted, a deposit on a closed date or above the total.
+    ' Quotation to order refusals, before any stock is posted: a quotation already converted, a deposit on a closed date or above the total.
     <Fact>
     Public Sub QuotesToOrder_RefusesConvertedOrClosed()
         Dim db = NewDb()
@@ -204,7 +204,7 @@ Public Class SalesTests
         Assert.Equal("L1,10;L2,0;L3,0", Lines(db, "select A01,C93 from TBB009L order by A01"))
     End Sub
 
-    ' J6: open, short, printable and overdue orders per warehouse, the counters, and the daily recount of
+    ' Order status: open, short, printable and overdue orders per warehouse, the counters, and the daily recount of
     ' ordered stock (TBB005.C03) stamped in TBA021.C12.
     <Fact>
     Public Sub MainOrderFlag_CountsPerWarehouse()
@@ -227,7 +227,7 @@ Public Class SalesTests
         Assert.Equal(Day(0), Q(db, "select C12 from TBA021"))
     End Sub
 
-    ' J7: a transfer document (TBB107/TBB108) from an order, a sale, a sales return and a goods receipt;
+    ' Transfers: a transfer document (TBB107/TBB108) from an order, a sale, a sales return and a goods receipt;
     ' its stock moved between the warehouses and the source marked. The sale's item P3 is short in W2 but
     ' may go negative (TBA011.C17).
     <Fact>
@@ -268,7 +268,7 @@ Public Class SalesTests
         Assert.Equal(String.Join(",", id.Skip(1)), Q(db, "select C50 from TBB009") & "," & Q(db, "select C50 from TBB009R") & "," & Q(db, "select C07 from TBB014"))
     End Sub
 
-    ' J7 refusals, before any document is written: same warehouse, short stock, a sale already transferred.
+    ' Transfer refusals, before any document is written: same warehouse, short stock, a sale already transferred.
     <Fact>
     Public Sub ToAllocation_Refusals()
         Dim db = NewDb()
@@ -286,7 +286,7 @@ Public Class SalesTests
         Assert.Equal("0", Q(db, "select count(*) from TBB107"))
     End Sub
 
-    ' J8: sales per hour of a store over all days, weekdays (B) and weekends (C).
+    ' Sales per hour of a store over all days, weekdays (B) and weekends (C).
     <Fact>
     Public Sub ConsumptionTimeXY_PerHour()
         Dim db = NewDb()
@@ -305,7 +305,7 @@ Public Class SalesTests
         Assert.Equal({"09,1,1,100,50,3;14,1,1,30,20,1", "09,0,1,100,0,1", "09,1,0,0,50,2;14,1,1,30,20,1"}, got.ToArray())
     End Sub
 
-    ' J9: stock of the ordered items per warehouse, a kit's from its parts (PuC703="A"), fed to pubItemAllotP3.
+    ' Allocation: stock of the ordered items per warehouse, a kit's from its parts (PuC703="A"), fed to pubItemAllotP3.
     <Fact>
     Public Sub CustOrderIn_getTBB005_FeedsAllot()
         Dim db = NewDb(c703:="A")

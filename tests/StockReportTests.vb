@@ -1,4 +1,4 @@
-' Stock reports (J46-J49) on the documents of StockDb.Docs, each run from its public call.
+' Stock reports on the documents of StockDb.Docs, each run from its public call.
 Public Class StockReportTests
     Private Shared Function ReportDb() As ClassDB
         Dim db = NewDb()

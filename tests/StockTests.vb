@@ -1,4 +1,4 @@
-' Stock posting and balances (J40-J45): documents written into a new database, each job run from its public call.
+' Stock posting and balances: documents written into a new database, each job run from its public call.
 Public Class StockTests
     ' fun_stockEdit and fun_stockTBB007TempQtyEdit refuse every call from the licence's end day on.
     Friend Shared ReadOnly Licensed As Boolean = Date.Now < New Date(2026, 12, 31)
