@@ -437,7 +437,7 @@ Partial Public Class Bfun
     End Function
 
     ''' <summary>
-    ''' The line's list amount, DefAmt × C02 (the 數量金額 of Bfun7.vb).
+    ''' The line's list amount, DefAmt × C02 (the 數量金額 of Bfun.SaleTotalPrice.vb).
     ''' </summary>
     Private Function element_qty(r As DataRow) As Double
         Return CDBL_X(r.Item("DefAmt")) * CDBL_X(r.Item("C02"))
