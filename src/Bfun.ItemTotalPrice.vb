@@ -104,11 +104,11 @@ Partial Public Class Bfun
 
                         ' Da1 and Db1 are summed over different row filters (fun_數量 and fun_金額),
                         ' and their ratio gives D折扣單價.
-                        Da1 = refdtItem.AsEnumerable().Where(AddressOf fun_指定商品).Where(AddressOf fun_數量).Sum(AddressOf element_qty)
-                        Db1 = refdtItem.AsEnumerable().Where(AddressOf fun_指定商品).Where(AddressOf fun_金額).Sum(AddressOf element_m)
+                        Da1 = refdtItem.AsEnumerable().Where(AddressOf fun_指定商品).Where(AddressOf fun_數量).Sum(AddressOf element_amount)
+                        Db1 = refdtItem.AsEnumerable().Where(AddressOf fun_指定商品).Where(AddressOf fun_金額).Sum(AddressOf element_quantity)
                     Else
-                        Da1 = refdtItem.AsEnumerable().Where(AddressOf fun_非指定商品).Where(AddressOf fun_數量).Sum(AddressOf element_qty)
-                        Db1 = refdtItem.AsEnumerable().Where(AddressOf fun_非指定商品).Where(AddressOf fun_金額).Sum(AddressOf element_m)
+                        Da1 = refdtItem.AsEnumerable().Where(AddressOf fun_非指定商品).Where(AddressOf fun_數量).Sum(AddressOf element_amount)
+                        Db1 = refdtItem.AsEnumerable().Where(AddressOf fun_非指定商品).Where(AddressOf fun_金額).Sum(AddressOf element_quantity)
                     End If
 
                     D折扣單價 = CDBL_X(Da1) / CDBL_X(Db1)
@@ -439,14 +439,14 @@ Partial Public Class Bfun
     ''' <summary>
     ''' The line's list amount, DefAmt × C02 (the 數量金額 of Bfun.SaleTotalPrice.vb).
     ''' </summary>
-    Private Function element_qty(r As DataRow) As Double
+    Private Function element_amount(r As DataRow) As Double
         Return CDBL_X(r.Item("DefAmt")) * CDBL_X(r.Item("C02"))
     End Function
 
     ''' <summary>
     ''' The line's quantity C02, so that Da1 / Db1 is the list unit price (2 × 120 − 200 = 40).
     ''' </summary>
-    Private Function element_m(r As DataRow) As Double
+    Private Function element_quantity(r As DataRow) As Double
         Return CDBL_X(r.Item("C02"))
     End Function
 
