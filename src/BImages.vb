@@ -53,15 +53,15 @@ Public Class BImages
                 readLen = 0
                 Dim bytes() As Byte, segLen As Integer
                 Using fb As New FileStream(updesFile, FileMode.Create)
-                Do While readLen < iLen
-                    ' For example, 300000 bytes are read as 131072, 131072 and then 37856.
-                    segLen = IIf(iLen - readLen >= Cln, Cln, iLen - readLen)
-                    DB.objCmd.CommandText = String.Format(readSQL, readLen, segLen)
-                    bytes = DB.objCmd.ExecuteScalar()
-                    fb.Write(bytes, 0, bytes.Length)
-                    readLen += segLen
-                Loop
-                fb.Close()
+                    Do While readLen < iLen
+                        ' For example, 300000 bytes are read as 131072, 131072 and then 37856.
+                        segLen = IIf(iLen - readLen >= Cln, Cln, iLen - readLen)
+                        DB.objCmd.CommandText = String.Format(readSQL, readLen, segLen)
+                        bytes = DB.objCmd.ExecuteScalar()
+                        fb.Write(bytes, 0, bytes.Length)
+                        readLen += segLen
+                    Loop
+                    fb.Close()
                 End Using
             End If
 
