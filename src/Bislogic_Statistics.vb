@@ -261,7 +261,6 @@ Partial Public Class Bislogic
         Dim str入庫否 As String
         Dim str調整類別 As String
         Dim sqlwhere As String
-        Dim blnTemp As Boolean = False
         Try
 
             ' Certification is checked before any read or write. A failure returns False with its
@@ -284,6 +283,9 @@ Partial Public Class Bislogic
             str入庫否 = dt_tb6.Rows(0).Item("C03").ToString
             str調整類別 = dt_tb6.Rows(0).Item("C13").ToString
 
+            ' A staging table left by a run that failed before its drop is dropped first.
+            Exec_Sql(DB, New System.Text.StringBuilder(" drop table " & Ft_Tb(DB.PubDBType, "TBB005Temp170817")), 0, False, "")
+
             ' One staging row per slip line: A01 takes the line's item, A02 is a fixed "A", A03 is
             ' the category, C02 is a single space and the quantity columns are zero.
             strsql = " select C01 as A01,"
@@ -299,7 +301,6 @@ Partial Public Class Bislogic
             strsql &= String.Format(" where A01={0}", DB.sqlstr(str單號))
             DB.objCmd.CommandText = strsql
             DB.objCmd.ExecuteNonQuery()
-            blnTemp = True
 
             ' The anti-join on A01, A02 and A03 inserts only keys not yet in TBB005. Existing rows
             ' keep their quantities, and new rows start with book quantity C01 = 0. An item listed
@@ -312,12 +313,10 @@ Partial Public Class Bislogic
             DB.objCmd.CommandText = strsql
             DB.objCmd.ExecuteNonQuery()
 
-            ' The drop runs here if both statements above succeeded. After an exception the
-            ' handler drops it instead.
+            ' The drop runs only if both statements above succeeded. An exception skips it.
             strsql = " drop table " & Ft_Tb(DB.PubDBType, "TBB005Temp170817")
             DB.objCmd.CommandText = strsql
             DB.objCmd.ExecuteNonQuery()
-            blnTemp = False
 
             ' Stamps C02 of this slip's TBB005 rows for the category with the current time. The
             ' join a.A01=b.C01 matches the TBB005 key to the line item.
@@ -356,13 +355,6 @@ Partial Public Class Bislogic
             End Select
         Catch ex As Exception
             ErrMessage = Err.Description
-            If blnTemp Then
-                Try
-                    DB.objCmd.CommandText = " drop table " & Ft_Tb(DB.PubDBType, "TBB005Temp170817")
-                    DB.objCmd.ExecuteNonQuery()
-                Catch
-                End Try
-            End If
             Return False
         End Try
         Return True
