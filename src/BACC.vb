@@ -829,7 +829,7 @@ Public Class BACC
         dtC04.Columns.Add("C04N", GetType(String))
         Try
             Try
-                SQL = " Select 'V' as SV,a.A01,a.C01,a.C46 as Amt,"
+                SQL = " Select 'V' as SV,a.A01,a.C01,a.C46-" & Ft_IIF_Isnull(DB.PubDBType, "a.C92", "0") & " as Amt,"
                 SQL += Ft_IIF_Isnull(DB.PubDBType, "b.C02", "''") & " as C04N,"
                 SQL += "a.C90 as ARA03,"
                 SQL += Ft_IIF_Isnull(DB.PubDBType, "c.C01", "''") & " as ARWayN,a.C04,a.C63 as WHID"

@@ -115,6 +115,8 @@ Public Class AccountingTests
         Dim db = NewDb(), vno = "", msg = ""
         Order(db, "L1", 1050, 50, "00002")
         Order(db, "L2", 400, 0, "00001")
+        ' 100 of L2's 400 is collected already.
+        X(db, "update TBB009L set C92=100 where A01='L2'")
         Dim acc As New BACC
         Assert.True(acc.fun_Order_Subpoena_Add(db, "L1", vno, "U1", "", msg), msg)
         Assert.Equal("2204 b 50;2206 b 1000;1124 a 1050;", Lines(db, vno))
@@ -159,6 +161,8 @@ Public Class AccountingTests
         Dim db = NewDb(), r1 = "", r2 = "", vno = "", msg = ""
         Order(db, "L1", 1050, 50, "00002")
         Order(db, "L2", 400, 0, "00001")
+        ' 100 of L2's 400 is collected already.
+        X(db, "update TBB009L set C92=100 where A01='L2'")
         Dim acc As New BACC
         ' As its callers do: in a transaction, the receipt and then its voucher.
         db.objCmd.Transaction = db.Cn.BeginTransaction()
@@ -170,8 +174,8 @@ Public Class AccountingTests
         Assert.True(acc.PRO_MONEY1_訂單訂金(db, "L2", r2, "2026/12/11", "0", "訂金", msg), msg)
         Assert.Equal(1050, N(db, "select C92 from TBB009L where A01='L1'"))
         Assert.Equal(400, N(db, "select C92 from TBB009L where A01='L2'"))
-        Assert.Equal(400, N(db, $"select C02 from TBB100 where A01='{r2}' and C01='2026/12/11'"))
-        Assert.Equal(400, N(db, $"select C03 from TBB101 where A01='{r2}' and C01='L2' and C04='C' and C06='00001'"))
+        Assert.Equal(300, N(db, $"select C02 from TBB100 where A01='{r2}' and C01='2026/12/11'"))
+        Assert.Equal(300, N(db, $"select C03 from TBB101 where A01='{r2}' and C01='L2' and C04='C' and C06='00001'"))
         ' A deposit already collected is not collected again.
         Assert.False(acc.PRO_MONEY1_訂單訂金(db, "L1", r1, "2026/12/12", "0", "訂金", msg))
         Assert.Contains("L1", msg)
