@@ -312,17 +312,17 @@ Partial Public Class Bislogic
             If DtMaster IsNot Nothing Then
                 Dim Days As String = str計算日起, Day7 As String = str計算日迄, Day3 As String = ""
                 Dim strTemp3 As String
-                If Pri_TBA110C01 = "B" Then
-                    If Pri_TBA110C02 = "12" Then
+                If by計算方式 = "B" Then
+                    If strNextDay = "12" Then
                         Day3 = Day7
                     Else
-                        Day3 = DateAdd(DateInterval.Month, 12 - CDBL_X(Pri_TBA110C02), CDate(Day7)).ToString("yyyy/MM/dd", System.Globalization.CultureInfo.InvariantCulture)
+                        Day3 = DateAdd(DateInterval.Month, 12 - CDBL_X(strNextDay), CDate(Day7)).ToString("yyyy/MM/dd", System.Globalization.CultureInfo.InvariantCulture)
                     End If
                 Else
-                    If Pri_TBA110C02 = "12" Then
+                    If strNextDay = "12" Then
                         Day3 = Day7
                     Else
-                        Day3 = DateAdd(DateInterval.Day, 84 - CDBL_X(Pri_TBA110C02) * 7, CDate(Day7)).ToString("yyyy/MM/dd", System.Globalization.CultureInfo.InvariantCulture)
+                        Day3 = DateAdd(DateInterval.Day, 84 - CDBL_X(strNextDay) * 7, CDate(Day7)).ToString("yyyy/MM/dd", System.Globalization.CultureInfo.InvariantCulture)
                     End If
                 End If
                 Dim ADDDay As Integer = DateDiff(DateInterval.Day, CDate(Day3), CDate(Days), vbSunday, FirstWeekOfYear.Jan1) + 1

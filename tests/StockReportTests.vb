@@ -93,6 +93,10 @@ Public Class StockReportTests
         Assert.True(bl.pub_Up_Pr_ITEMC36C37(db, False, "", "2026/12/15", "", "", "", "", True, False, "", "", msg, c08, c09, m, d, from, upto), msg)
         Assert.Equal("2026/11/30 2025/12/01", from & " " & upto)
         Assert.Equal("X1 4|X2 0", String.Join("|", m.Rows.Cast(Of DataRow).OrderBy(Function(r) r("A01")).Select(Function(r) r("A01") & " " & CDbl(r("建議採購量")))))
+        ' A method and interval passed by the caller (weekly, 6 weeks) also set the day span of the usable-stock days.
+        m = New DataTable
+        Assert.True(bl.pub_Up_Pr_ITEMC36C37(db, False, "", "2026/12/15", "", "", "", "", True, False, "", "", msg, c08, c09, m, d, from, upto, 0, "A", "6"), msg)
+        Assert.Equal("X1 14", String.Join("|", m.Rows.Cast(Of DataRow).Where(Function(r) r("A01") = "X1").Select(Function(r) r("A01") & " " & CDbl(r("庫存可用")))))
         Exec(db, "update TBA110 set C03='X'")
         Assert.False(bl.pub_Up_Pr_ITEMC36C37(db, False, "", "2026/12/15", "", "", "", "", True, False, "", "", msg, c08, c09))
     End Sub
