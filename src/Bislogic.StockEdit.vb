@@ -590,6 +590,8 @@ Partial Public Class Bislogic
                         Err.Description = "進貨單發生異常,請重新查詢."
                         Err.Raise(1)
                     End If
+                    ' A work table left by a call that failed before its drop is dropped first.
+                    Exec_Sql(DB, New StringBuilder(" Drop Table " & Ft_Tb(DB.PubDBType, "TBB023Temp")), 0, False, "")
                     '先調出更改前的資料
                     strSQL = " Select C08 as A01,C09 as A02,C10 as A03,C01,sum(C04) as C06 "
                     strSQL &= " into " & Ft_Tb(DB.PubDBType, "TBB023Temp")

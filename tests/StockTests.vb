@@ -93,7 +93,7 @@ Public Class StockTests
         Row(db, "TBB014", "A01,A02,C18", "R2", "A", "W1")
         Exec(db, "select * into #TBB015Temp from TBB015 where 1=0")
         Row(db, "#TBB015Temp", "A01,A02,A03,C01,C04,C08,C09,C10", "R2", "A", 1, "X1", 4, "S9", "A", "1")
-        Dim bl As New Bislogic, m1 = "", m2 = "", m3 = "", m4 = "", m5 = ""
+        Dim bl As New Bislogic, m1 = "", m2 = "", m3 = "", m4 = "", m5 = "", m6 = ""
         Dim ok1 = bl.fun_stockEdit(db, "TBB011", "TBB011", True, 1, "D1", "", "U1", m1)
         Dim first = Cell(db, "select C56 from TBB009")
         Dim ok2 = bl.fun_stockEdit(db, "TBB011", "TBB011", True, 1, "D1", "", "U2", m2)
@@ -115,6 +115,8 @@ Public Class StockTests
         Assert.False(ok4) : Assert.Equal("進貨單發生異常,請重新查詢.", m4)
         ' A staged line drawn from a scrap line that does not exist is stopped before anything is posted.
         Assert.False(ok5) : Assert.Equal("採購單發生異常,請取消在編輯.", m5)
+        ' Its work table does not stay behind: the same call is refused again for the same reason.
+        Assert.False(bl.fun_stockEdit(db, "TBB015U", "", True, 1, "R2", "", "U6", m6)) : Assert.Equal(m5, m6)
         Assert.Equal("0", Cell(db, "select count(*) from TBB015"))
     End Sub
 
