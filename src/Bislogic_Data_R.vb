@@ -144,8 +144,8 @@ Partial Public Class Bislogic
             If strEditType.Trim = "" Or strEditType.Trim = "E1" Then
                 '換貨單
                 strSQL = " insert into " + fun_TQL.Ft_Tb(DB.PubDBType, "prnItemList") & " (" & strF2 & ")"
-                strSQL = strSQL & String.Format(" select a.C01,a.A01,{0},b.C02," & fun_TQL.Ft_IIF(DB.PubDBType, "a.C07='B'", "a.C05", "a.C04") & ",", DB.sqlstr(fw("", byLanguage), False))
-                strSQL = strSQL & "b.C07,"
+                strSQL = strSQL & String.Format(" select a.C01,a.A01,{0},b.C07," & fun_TQL.Ft_IIF(DB.PubDBType, "a.C07='B'", "a.C05", "a.C04") & ",", DB.sqlstr(fw("", byLanguage), False))
+                strSQL = strSQL & "b.C01,"
                 strSQL = strSQL & "a.C03,"
                 strSQL = strSQL & "b.C03 as 批號,"
                 strSQL = strSQL & "b.C04 as 有效日,"
@@ -165,8 +165,8 @@ Partial Public Class Bislogic
                 selcStr.AppendLine(strSQL)
 
                 strSQL = " insert into " + fun_TQL.Ft_Tb(DB.PubDBType, "prnItemList") & " (" & strF2 & ")"
-                strSQL = strSQL & String.Format(" select a.C01,a.A01,{0},b.C02," & fun_TQL.Ft_IIF(DB.PubDBType, "a.C07='C'", "a.C05", "a.C04") & ",", DB.sqlstr(fw("", byLanguage), False))
-                strSQL = strSQL & "b.C07,a.C03,"
+                strSQL = strSQL & String.Format(" select a.C01,a.A01,{0},b.C07," & fun_TQL.Ft_IIF(DB.PubDBType, "a.C07='C'", "a.C05", "a.C04") & ",", DB.sqlstr(fw("", byLanguage), False))
+                strSQL = strSQL & "b.C01,a.C03,"
                 strSQL = strSQL & "b.C03 as 批號,"
                 strSQL = strSQL & "b.C04 as 有效日,"
                 strSQL = strSQL & "3.9,a.C08,a.C09"
