@@ -164,6 +164,7 @@ Partial Public Class Bfun
             Return True
         Catch ex As Exception
             referrMessage = Err.Description
+            fun_accessregeditUp = False
         End Try
 
     End Function
@@ -448,6 +449,7 @@ Partial Public Class Bfun
     ''' </summary>
     Public Function GetExcelToPDF(ByVal byfileNameExcel As String, ByVal byfileNamePDF As String, ByRef errMessage As String) As Boolean
         '檔案格式Excel轉PDF 
+        Dim lo_app As Excel.Application = Nothing
 
         Try
             If Not fun_App7.pub_chack_Certification(errMessage) Then
@@ -465,21 +467,24 @@ Partial Public Class Bfun
             End If
 
 
-            Dim lo_app As New Excel.Application
+            lo_app = New Excel.Application
 
             Dim lbook As Object = lo_app.Workbooks.Open(byfileNameExcel)
 
             '將wb：物件或來源工作簿匯出成為PDF檔案格式；
             lbook.ExportAsFixedFormat(Excel.XlFixedFormatType.xlTypePDF, byfileNamePDF)
 
-            lo_app.Workbooks.Close()
-            lo_app.Quit()
-
         Catch ex As Exception
             ' Err.Description carries the text of the caught exception, or the certification
             ' message raised above.
             errMessage = Err.Description
             Return False
+        Finally
+            ' Excel is closed on the failure path too, so no hidden instance stays running.
+            If lo_app IsNot Nothing Then
+                lo_app.Workbooks.Close()
+                lo_app.Quit()
+            End If
         End Try
 
         Return True
