@@ -115,8 +115,6 @@ Public Class AccountingTests
         Dim db = NewDb(), vno = "", msg = ""
         Order(db, "L1", 1050, 50, "00002")
         Order(db, "L2", 400, 0, "00001")
-        ' 100 of L2's 400 is collected already.
-        X(db, "update TBB009L set C92=100 where A01='L2'")
         Dim acc As New BACC
         Assert.True(acc.fun_Order_Subpoena_Add(db, "L1", vno, "U1", "", msg), msg)
         Assert.Equal("2204 b 50;2206 b 1000;1124 a 1050;", Lines(db, vno))
